@@ -1,0 +1,104 @@
+Imports System.IO
+Imports System.Security.Cryptography
+Imports System.Text
+
+Public Class Decrypt : Implements ASDecrypt
+
+    Private Const KeyData As String = "RSA_PRIVATE_KEY_XML_PLACEHOLDER"
+
+    Private lDecryptArray As Object
+
+    Private Const HeaderOffset As Integer = 4
+
+    Public Function getRow(ByVal rowid As Integer) As String Implements ASDecrypt.getRow
+        If IsArray(lDecryptArray) Then
+            If rowid + HeaderOffset > UBound(lDecryptArray) Then
+                Return "INVALID ROW"
+            Else
+                Return lDecryptArray(rowid + HeaderOffset)
+            End If
+        Else
+            ' Until LoadFile succeeds, lDecryptArray is not an array and no row lookup is tried.
+            Return "FILE NOT LOADED"
+        End If
+    End Function
+
+    ''' <summary>
+    ''' Returns the split line count minus the four header lines, so 10 lines give 6.
+    ''' </summary>
+    Public Function LoadFile(ByVal sPath As String) As Integer Implements ASDecrypt.LoadFile
+        Dim oReader As StreamReader
+        Dim sReadBuffer As String = String.Empty
+        Dim sDataBuffer As New System.Text.StringBuilder()
+        Dim iCurrentLine As Integer
+        Try
+            oReader = New StreamReader(sPath)
+            sReadBuffer = oReader.ReadToEnd()
+            oReader.Close() : oReader.Dispose() : oReader = Nothing
+
+            'Split on caret character because this is actually multiply encoded RSA with a max encoded length of ~130 chars.
+            Dim sReadArray() As String
+            sReadArray = Split(sReadBuffer, "^")
+            iCurrentLine = UBound(sReadArray)
+            sReadBuffer = String.Empty
+            ' Chunks are decrypted separately and appended in file order, so a line may span
+            ' chunks.
+            For Each line As String In sReadArray
+                sReadBuffer = line
+                iCurrentLine += 1
+                If iCurrentLine >= 25 Then
+                    iCurrentLine = 0
+                End If
+                sDataBuffer.Append(DecryptData(sReadBuffer))
+            Next
+
+
+            'Now split on the line feed it should have reconstructed back to.
+            lDecryptArray = sDataBuffer.ToString().Split(vbLf)
+            'base zero version so split array does not contain a header line.
+
+            LoadFile = lDecryptArray.Length - HeaderOffset
+            sDataBuffer.Length = 0 : sDataBuffer = Nothing
+            sReadBuffer = Nothing
+        Catch ex As Exception
+            LoadFile = 0
+            Throw ex
+        End Try
+    End Function
+
+    Private Function DecryptData(ByVal theData As String) As String
+        Dim oReader As RSACryptoServiceProvider = New RSACryptoServiceProvider
+        Dim sReadArray() As String
+        Dim DataBuffer As New System.Text.StringBuilder
+        Try
+            If theData <> "" Then
+                'Assign key
+                oReader.FromXmlString(KeyData)
+                ' Each chunk is a comma-separated list of decimal byte values, and CByte throws on
+                ' values above 255.
+                sReadArray = Split(theData, ",")
+                Dim bytes() As Byte
+                ReDim bytes(UBound(sReadArray))
+
+                For X As Integer = 0 To UBound(sReadArray)
+                    bytes(X) = CByte(Val(sReadArray(X)))
+                Next
+
+                ' False selects PKCS#1 v1.5 padding rather than OAEP.
+                Dim finalarray As Byte() = oReader.Decrypt(bytes, False)
+
+                For X As Long = 0 To UBound(finalarray)
+                    ' Each decrypted byte becomes one character.
+                    DataBuffer.Append(Chr(finalarray(X)))
+                Next
+            Else
+                ' An empty chunk, such as one after a trailing caret, adds nothing.
+                DataBuffer.Append(theData)
+            End If
+        Catch ex As Exception
+            Throw ex
+        End Try
+        DecryptData = DataBuffer.ToString
+    End Function
+
+End Class
