@@ -1,7 +1,7 @@
 using System;
 using System.Linq;
 
-namespace COMTRADEArchive
+namespace COMTRADEArchive.Legacy
 {
     /// <summary>
     /// Handles recordings with short names (16 characters or fewer before the extension): each CFG

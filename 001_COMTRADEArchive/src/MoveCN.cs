@@ -1,6 +1,6 @@
 using System;
 
-namespace COMTRADEArchive
+namespace COMTRADEArchive.Legacy
 {
     /// <summary>
     /// Same pipeline as MoveCD, intended for long names; the date comes from the year and month

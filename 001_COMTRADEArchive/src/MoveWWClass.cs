@@ -1,7 +1,7 @@
 using System;
 using System.Linq;
 
-namespace COMTRADEArchive
+namespace COMTRADEArchive.Legacy
 {
     class MoveWWClass
     {

@@ -71,9 +71,8 @@ namespace COMTRADEArchive
                     {
                         if (args[1].Length > 0)
                         {
-                            // With exactly four arguments the fourth is a month/day/year date that
-                            // selects a year-month subfolder for the success log; any other count
-                            // passes an empty date and dateVar 0.
+                            // args[2] is the non-event folder; with exactly four arguments the
+                            // fourth is the event folder, and any other count passes an empty one.
                             if(args.Length == 4)
                             {
                                 MoveWWClass.MultipleCSVFileReader(args[1], args[2], args[3],1);
