@@ -75,7 +75,7 @@ namespace COMTRADEArchive
                             {
                                 try
                                 {
-                                    string filenameNoDirectory = file.Substring(file.LastIndexOf("\\") + 1);
+                                    string filenameNoDirectory = System.IO.Path.GetFileName(file);
                                     // Only names with five or more commas are treated as
                                     // recordings.
                                     int test500 = FileOperations.DetermineRename(filenameNoDirectory);

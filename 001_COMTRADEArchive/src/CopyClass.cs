@@ -121,7 +121,7 @@ namespace COMTRADEArchive
                     int renameFilesCheck = FileOperations.DetermineRename(file);
                     if (renameFilesCheck == 1)
                     {
-                        string filename = file.Substring(file.LastIndexOf('\\') + 1);
+                        string filename = System.IO.Path.GetFileName(file);
                         int cfgPeriodIndex = filename.LastIndexOf(".");
                         string cfgName = filename.Substring(0, cfgPeriodIndex);
                         string[] fileDetails = cfgName.Split(',');

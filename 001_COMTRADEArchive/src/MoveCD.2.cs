@@ -102,7 +102,7 @@ namespace COMTRADEArchive
                         string ext = file.Substring(file.LastIndexOf('.') + 1);
                         ext = ext.ToUpper();
                         //Rename file format: YEAR_MONTH_DAY,HOUR_MIN_SEC,TIMEZONE,POLLINGSERVER,IEDNAME,STATION_CODE.LOG
-                        string tempfile = file.Substring(file.LastIndexOf("\\") + 1);
+                        string tempfile = Path.GetFileName(file);
                         int validFilename = FileOperations.DetermineRename(tempfile);
                         // A return of 1 from DetermineRename is the only outcome that proceeds to
                         // archiving; any other value falls through to the "not in the COMNAME

@@ -268,7 +268,7 @@ namespace COMTRADEArchive
                         extention = extention.ToUpper();
 
                         // Remove directory here
-                        string filenameNoDir = fileToCheck.Substring(fileToCheck.LastIndexOf("\\") + 1);
+                        string filenameNoDir = Path.GetFileName(fileToCheck);
 
                         // this function returns a positive integer if files need renaming
                         int renameResult = FileOperations.DetermineRename(filenameNoDir);

@@ -81,7 +81,7 @@ namespace COMTRADEArchive
                     }
 
                     // Check and get .HDR file
-                    string hdrFilename = ArchiveTools.CheckFileName(destination, ".HDR");
+                    string hdrFilename = ArchiveTools.CheckFileName(filename, ".HDR");
                     // Stays empty when no .HDR is found, and its move is then skipped.
                     string hdrDestFilename = "";
                     // Create new filename strings
@@ -93,7 +93,7 @@ namespace COMTRADEArchive
                     }
 
                     // Check and get .INF file
-                    string infFilename = ArchiveTools.CheckFileName(destination, ".INF");
+                    string infFilename = ArchiveTools.CheckFileName(filename, ".INF");
                     // Stays empty when no .INF is found, and its move is then skipped.
                     string infDestFilename = "";
                     // Create new filename strings

@@ -992,7 +992,7 @@ namespace COMTRADEArchive
                 //Open reports
                 foreach (string file in files)
                 {
-                    string lastFile = file.Substring(file.LastIndexOf('\\') + 1);
+                    string lastFile = Path.GetFileName(file);
                     lastFile = lastFile.ToUpper();
                     if (lastFile == "DME_FAULT_REPORT.DIG")
                     {
