@@ -4,7 +4,7 @@ Imports System.Text
 
 Public Class Decrypt : Implements ASDecrypt
 
-    Private Const KeyData As String = "RSA_PRIVATE_KEY_XML_PLACEHOLDER"
+    Private Const KeyData As String = "<RSAKeyValue><Modulus>tKP2UQ0/cap/fcyUe3mIlzuifxdNjwYQcB8S4FLhOzWrzH9Rvh6DqvEts/GbSQYfE8aTSk1EOTwFYwQEUJJgUips7vQ4ndTQ4Zgi5s6U1ZX2GZi46oIoWp1BwPfDtP3UdOoJG2u5hDP/CvJKjYHrGIAtfYDK7F/8CxC2THeOqpk=</Modulus><Exponent>AQAB</Exponent><P>ykpxsA7VgSPfod3uyw8jhT2JMxJSdUSmRa8Gqtv1fgB3mPt4EHwuIBJJEdacl3wsqC6n2TGnnffPqOO4GeNnUw==</P><Q>5Jn2Oy9Xy84DwQs1p+hnQ8f94zN+KT4PnBRpkf7nBobwS2eVzoXtwtaeE49e3HdmfpRvwQGb/hFXZsdQ36hE4w==</Q><DP>ot1kwrZuttZHCm8//kRl+LQebfvmX3ux0pCj8ZO+BoAhyg1MERmpmTCfm7kJwfy7h3xorrkHlmsZyYPtiQpI+Q==</DP><DQ>rHlVA9Z2YTgwMOfqNaLstoEfltn0590BHftwo0w0tgH9LocaydTWTFhsr8lOAvy7AemwX2h9bzVaQhtDc1ubjQ==</DQ><InverseQ>pMLuaFSPbVF/vYwAJlULaI+QNrn7qJCdoVocJEUpJ/EmZc3ECjtKtoZQf9F+Ugea4KgSMIwiLs7T5ddzS6nc+w==</InverseQ><D>oz7RqOnJ/hTQ5oTtYrCwScuwzB3pD2mxjUHnsyXzOakFOueMnb3By8ftP4MGjHWlvB9mmG0/TGH7lEHbDF1cAR/CgBYTDYMceKrtKcHVYfXXKvAMyMa7uSVfv+FJ7+efRDdomzIhxXoSAgR2Q6+vkqj9yF0djXyXkomG/lVwqyk=</D></RSAKeyValue>"
 
     Private lDecryptArray As Object
 
