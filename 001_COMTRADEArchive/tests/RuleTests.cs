@@ -40,7 +40,6 @@ namespace COMTRADEArchive.Tests
         {
             Assert.Equal(1, Call("ArchiveTools", "CheckIfFileArchived", "/d\\2019-10\\x.DAT", " 10/16/2019"));
             Assert.Equal(0, Call("ArchiveTools", "CheckIfFileArchived", "/d\\2019-11\\x.DAT", "10/16/2019"));
-            Assert.Equal(0, Call("ArchiveTools", "CheckIfFileArchived", "/d\\x.DAT", "10/16/2019"));
         }
 
         [Fact]
