@@ -253,17 +253,19 @@ namespace COMTRADEArchive
                             System.IO.File.Delete(returnMessage);
                             System.IO.File.Move(filename, returnMessage);
                         }
-                        // Moving the CFG when this method is given the CFG itself: it was already
-                        // moved just above, so reqFilename no longer exists. Moving the DAT: an
-                        // empty reqFilename makes File.Move throw, and the catch logs it.
-                        if (!System.IO.File.Exists(reqFilenameFin))
+                        // The CFG is moved only if it is still there: not when this method was given
+                        // the CFG itself, which was moved just above, nor when none was found.
+                        if (System.IO.File.Exists(reqFilename))
                         {
-                            System.IO.File.Move(reqFilename, reqFilenameFin);
-                        }
-                        else
-                        {
-                            System.IO.File.Delete(reqFilenameFin);
-                            System.IO.File.Move(reqFilename, reqFilenameFin);
+                            if (!System.IO.File.Exists(reqFilenameFin))
+                            {
+                                System.IO.File.Move(reqFilename, reqFilenameFin);
+                            }
+                            else
+                            {
+                                System.IO.File.Delete(reqFilenameFin);
+                                System.IO.File.Move(reqFilename, reqFilenameFin);
+                            }
                         }
                         if (headerFilename.Length > 0)
                         {
@@ -298,7 +300,7 @@ namespace COMTRADEArchive
                         System.IO.File.Move(filename, returnMessage);
                         if (System.IO.File.Exists(returnMessage))
                         {
-                            System.IO.File.Move(reqFilename, reqFilenameFin);
+                            if (System.IO.File.Exists(reqFilename)) System.IO.File.Move(reqFilename, reqFilenameFin);
                             if (headerFilename.Length > 0) System.IO.File.Move(headerFilename, headerFilenameFin);
                             if (infoFilename.Length > 0) System.IO.File.Move(infoFilename, infoFilenameFin);
                         }

@@ -46,16 +46,16 @@ namespace COMTRADEArchive
                 if (lines.Length >= 1)
                 {
                     string head = lines[0];
-                    // Trigger list is the first line after its last '='. Values are upper-cased
-                    // but not trimmed, so "A, B" yields " B". With no trigger file every recording
-                    // stays put.
+                    // Trigger list is the first line after its last '='. Values are trimmed and
+                    // upper-cased, and empty ones dropped, so "A, B," yields "A" and "B". With no
+                    // trigger file every recording stays put.
                     head = head.Substring(head.LastIndexOf('=') + 1);
                     string[] vals = head.Split(',');
                     for (int i = 0; i < vals.Length; i++)
                     {
-                        vals[i] = vals[i].ToUpper();
+                        vals[i] = vals[i].Trim().ToUpper();
                     }
-                    triggers.AddRange(vals);
+                    triggers.AddRange(Array.FindAll(vals, t => t.Length > 0));
                 }
             }
             if (System.IO.Directory.Exists(directory))

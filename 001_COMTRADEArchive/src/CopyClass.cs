@@ -33,7 +33,7 @@ namespace COMTRADEArchive
             DateTime unixOrigin = new DateTime(1970, 1, 1, 0, 0, 0, 0);
 
             long unixNow = 0;
-            bool convSuccess = DateTime.TryParse(filetime, out DateTime dt);
+            bool convSuccess = DateTime.TryParse(filetime, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out DateTime dt);
             if (convSuccess)
             {
                 unixNow = (long)(dt - unixOrigin).TotalSeconds;
@@ -103,8 +103,8 @@ namespace COMTRADEArchive
         }
         /// <summary>
         /// Copies CFG/DAT/INF/HDR/CFF recordings whose name time is later than iniFileTime into
-        /// destinationDirectory, overwriting, and returns the latest time copied. The date fields
-        /// are parsed in the current culture.
+        /// destinationDirectory, overwriting, and returns the latest time copied. The month-first
+        /// date fields are parsed in the invariant culture, whatever the machine's culture.
         /// </summary>
         public static string CopyFiles(string currentDirectory, string destinationDirectory, string iniFileTime)
         {
@@ -118,15 +118,13 @@ namespace COMTRADEArchive
                 extension = extension.ToUpper();
                 if ((extension == "CFG") || (extension == "DAT") || (extension == "INF") || (extension == "HDR") || (extension == "CFF"))
                 {
-                    int renameFilesCheck = FileOperations.DetermineRename(file);
+                    int renameFilesCheck = FileOperations.DetermineRename(System.IO.Path.GetFileName(file));
                     if (renameFilesCheck == 1)
                     {
                         string filename = System.IO.Path.GetFileName(file);
                         int cfgPeriodIndex = filename.LastIndexOf(".");
                         string cfgName = filename.Substring(0, cfgPeriodIndex);
                         string[] fileDetails = cfgName.Split(',');
-                        // Needs at least two comma fields; fewer throws, and nothing in this
-                        // method catches it.
                         string sfiletime = GetDateTime(fileDetails[0], fileDetails[1]);
                         long filetime = GetUNIXTime(sfiletime);
                         long iniTime = GetUNIXTime(iniFileTime);

@@ -35,16 +35,15 @@ namespace COMTRADEArchive
                 {
                     string oneTrig = data[0];
                     // Only the first line of the file is read, and only the text after its last
-                    // '=' is kept. For example "TRIGS=ab,cd" yields the triggers AB and CD.
-                    // Entries are not trimmed, so a space after a comma becomes part of the
-                    // trigger.
+                    // '=' is kept. For example "TRIGS=ab, cd," yields the triggers AB and CD:
+                    // entries are trimmed, and empty ones, which would match every name, dropped.
                     oneTrig = oneTrig.Substring(oneTrig.LastIndexOf('=') + 1);
                     string[] setTrigs = oneTrig.Split(',');
                     for (int i = 0; i < setTrigs.Length; i++)
                     {
-                        setTrigs[i] = setTrigs[i].ToUpper();
+                        setTrigs[i] = setTrigs[i].Trim().ToUpper();
                     }
-                    Triggers.AddRange(setTrigs);
+                    Triggers.AddRange(Array.FindAll(setTrigs, t => t.Length > 0));
                 }
             }
             if (File.Exists(CE_Settings))
@@ -1114,11 +1113,9 @@ namespace COMTRADEArchive
                 {
                     if (SummaryFile.Count > 0)
                     {
-                        string currentTime = DateTime.Now.ToString();
-                        // This split assumes ToString yields "date time" with an optional
-                        // designator, separated by single spaces, and a date separated by '/' and
-                        // a time separated by ':'. Any other culture pattern throws here, and
-                        // because this runs inside finally, the exception escapes the method.
+                        // The invariant culture gives "MM/dd/yyyy HH:mm:ss" on any machine, the
+                        // "date time" form, '/' and ':' separated, that the split below expects.
+                        string currentTime = DateTime.Now.ToString(System.Globalization.CultureInfo.InvariantCulture);
                         string[] filenameComp = currentTime.Split(' ');
                         string[] filedate = filenameComp[0].Split('/');
                         string[] filetime = filenameComp[1].Split(':');

@@ -36,8 +36,9 @@ namespace COMTRADEArchive
             // Callers compare against this exact text to detect failure, so it must match the
             // literals they use.
             string errorString = "Cannot extract date or month";
-            // Split always returns at least one element, so the length check below always passes.
-            string[] checkNum = filename.Split('_');
+            // The extension is cut first, so a date piece just before it counts too. Split always
+            // returns at least one element, so the length check below always passes.
+            string[] checkNum = Path.GetFileNameWithoutExtension(filename).Split('_');
             // If we've got stuff in the filename
             if (checkNum.Length != 0)
             {
@@ -110,8 +111,6 @@ namespace COMTRADEArchive
             }
 
 
-            // Also returned when the date piece still carries the extension, e.g.
-            // "X_20210317.txt", whose last piece is 12 characters long.
             return errorString;
         }
 
@@ -179,8 +178,8 @@ namespace COMTRADEArchive
                 // match ignores case. Any single match is enough.
                 foreach (string txtTrig in triggers)
                 {
-                    // An empty trigger, for example from a trailing comma in the trigger file, is
-                    // contained in every string, so every file would go to No_Trip.
+                    // Empty triggers, for example from a trailing comma in the trigger file, were
+                    // dropped when it was read, since every string contains one.
                     if (txtName.Contains(txtTrig))
                     {
                         result = false;
@@ -222,18 +221,18 @@ namespace COMTRADEArchive
                     // Keeps the text after the last '='. For "TRIGS=ab,cd" the triggers are "AB"
                     // and "CD"; a line with no '=' is used whole.
                     savedText = savedText.Substring(savedText.LastIndexOf('=') + 1);
-                    // Spaces around the commas are not trimmed, so " cd" must match with its
-                    // space.
+                    // Spaces around the commas are trimmed, and empty entries, which every
+                    // name contains, are dropped.
                     string[] tempArray = savedText.Split(',');
                     // Make sure trigger string is uppercase for comparison operations.
                     for (int i = 0; i < tempArray.Length; i++)
                     {
                         // Uppercased to match CheckTrigger, which also uppercases the filename
                         // text.
-                        tempArray[i] = tempArray[i].ToUpper();
+                        tempArray[i] = tempArray[i].Trim().ToUpper();
                     }
                     // Save result to list.
-                    triggers.AddRange(tempArray);
+                    triggers.AddRange(Array.FindAll(tempArray, t => t.Length > 0));
                 }
             }
 
@@ -765,7 +764,7 @@ namespace COMTRADEArchive
                                 string yearDir = GetYearOrMonthTXT(filenameNoDir, 0);
 
                                 // Text files use this class's underscore-based parser, which needs
-                                // a YYYYMMDD piece between underscores.
+                                // an underscore-separated YYYYMMDD piece.
                                 if (yearDir != "Cannot extract date or month")
                                 {
                                     // Text files share the Year\Year-Month layout, under a TXT
@@ -1089,8 +1088,7 @@ namespace COMTRADEArchive
                                 else
                                 {
 
-                                    // No 8-character YYYYMMDD piece lies between underscores, for
-                                    // example when the date sits just before the extension.
+                                    // No underscore-separated 8-character YYYYMMDD piece.
                                     string errorText = "Unable to extract year or month. Filename: " + fileToCheck + "\n";
                                     File.AppendAllText(errorFile, errorText);
 
@@ -1107,9 +1105,7 @@ namespace COMTRADEArchive
                     catch (IOException ex)
                     {
                         // Re-create error message and save to file
-                        string textError = "IOException encountered while archiving " + fileToCheck + ": " + ex.Message;
-                        // Unlike the other messages, these catch entries have no trailing newline,
-                        // so they join the next log line.
+                        string textError = "IOException encountered while archiving " + fileToCheck + ": " + ex.Message + "\n";
                         File.AppendAllText(errorFile, textError);
 
                     }
@@ -1117,9 +1113,7 @@ namespace COMTRADEArchive
                     catch (IndexOutOfRangeException ex)
                     {
                         // Re-create error message and save to file
-                        string textError = "Index out of bounds exception encountered while archiving " + fileToCheck + ": " + ex.Message;
-                        // Unlike the other messages, these catch entries have no trailing newline,
-                        // so they join the next log line.
+                        string textError = "Index out of bounds exception encountered while archiving " + fileToCheck + ": " + ex.Message + "\n";
                         File.AppendAllText(errorFile, textError);
 
                     }
@@ -1127,8 +1121,7 @@ namespace COMTRADEArchive
                     catch (Exception ex)
                     {
                         // Re-create error message and save to file
-                        string textError = "Exception encountered while archiving files: " + ex.Message;
-                        // This message leaves out the file's name.
+                        string textError = "Exception encountered while archiving " + fileToCheck + ": " + ex.Message + "\n";
                         File.AppendAllText(errorFile, textError);
                     }
                 }
@@ -1137,7 +1130,7 @@ namespace COMTRADEArchive
             catch (Exception ex)
             {
                 // Re-create error message and save to file
-                string textError = "Exception encountered while archiving files: " + ex.Message;
+                string textError = "Exception encountered while archiving files: " + ex.Message + "\n";
                 // Reached only if listing the directory fails; no file is then counted.
                 File.AppendAllText(errorFile, textError);
             }

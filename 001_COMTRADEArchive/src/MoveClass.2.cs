@@ -9,8 +9,9 @@ namespace COMTRADEArchive
     /// </summary>
     class MoveClass
     {
-        // Clean up procedure for .WWD files
-        static void FileCleanUp(string filename, string destination, string errorFile)
+        // Clean up procedure for .WWD files. Returns false when the recording is still at its old
+        // path, because moving it failed.
+        static bool FileCleanUp(string filename, string destination, string errorFile)
         {
             // Any exception from the checks or moves below is caught at the end and appended to
             // the error log, so a failed clean-up never stops the caller's row loop.
@@ -68,9 +69,7 @@ namespace COMTRADEArchive
                 {
                     // Check and get .CFG file
                     string cfgFilename = ArchiveTools.CheckFileName(filename, ".CFG");
-                    // Stays empty when no .CFG is found. The .CFG move below is not guarded by a
-                    // length check, so an empty name there throws and is logged by the outer
-                    // catch.
+                    // Stays empty when no .CFG is found, and its move is then skipped.
                     string cfgDestFilename = "";
                     // Create new filename strings
                     if (cfgFilename.Length > 0)
@@ -108,9 +107,8 @@ namespace COMTRADEArchive
 
                     // Move all the files
                     File.Move(filename, destination);
-                    // Runs even when cfgFilename is empty; the exception that follows goes to the
-                    // error log.
-                    File.Move(cfgFilename, cfgDestFilename);
+                    // Moved only when the lookup above returned a name, like the others.
+                    if (cfgFilename.Length > 0) File.Move(cfgFilename, cfgDestFilename);
                     // Optional companion, moved only when the lookup above returned a name.
                     if (hdrFilename.Length > 0) File.Move(hdrFilename, hdrDestFilename);
                     // Optional companion, moved only when the lookup above returned a name.
@@ -124,6 +122,7 @@ namespace COMTRADEArchive
                 // The message carries no filename, so a log entry cannot be traced to a row.
                 File.AppendAllText(errorFile, textError);
             }
+            return !File.Exists(filename);
         }
 
         // Path Corrector fixes the destination directory issue
@@ -313,8 +312,8 @@ namespace COMTRADEArchive
                         {
                             // Fix path issue and send back.
                             string destFile = PathCorrector(filenameString);
-                            // Move .WWD files
-                            if (destFile != filenameString) FileCleanUp(filenameString, destFile, errorFile);
+                            // Move .WWD files; if the move fails, the row keeps the path the file is at.
+                            if (destFile != filenameString && !FileCleanUp(filenameString, destFile, errorFile)) destFile = filenameString;
                             // Attempt to parse priority variable into integer.
                             string priorityStr = csvArray1[priorityIndex];
                             // Surrounding spaces would make TryParse fail and drop the row with a
@@ -349,8 +348,8 @@ namespace COMTRADEArchive
 
                                     // Place corrected filename back in.
                                     destFile = "\"" + destFile + "\"";
-                                    // The corrected path is recorded even if FileCleanUp failed to
-                                    // move the file there.
+                                    // The corrected path is recorded unless FileCleanUp failed to
+                                    // move the file there (destFile was then set back above).
                                     appendLine += destFile;
                                     // Rebuild the csv by appending the correct path on the last cell of each row.
                                     fileText.Add(appendLine);

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 
@@ -15,8 +16,8 @@ namespace COMTRADEArchive
         private static List<string> myException = new List<string>();
 
         /// <summary>
-        /// Returns true only when every file was moved or copied. All failures are recorded in the
-        /// activity and exception logs rather than thrown.
+        /// Returns true once the record's main file was moved or copied, since its companions follow
+        /// it. All failures are recorded in the activity and exception logs rather than thrown.
         /// </summary>
         private static bool MoveCOMTRADERecord(string filename, string outputPath, bool isEvent)
         {
@@ -65,9 +66,8 @@ namespace COMTRADEArchive
                 if (switchVar == 0)
                 {
                     string targetPath = outputPath + "\\" + portableFilename;
-                    // Companion files are resolved from the source name. The resolved CFG is moved
-                    // or copied without a length check, so an empty result makes that call throw
-                    // after the main file has already been handled.
+                    // Companion files are resolved from the source name, and each is moved or copied
+                    // only when it was found.
                     string cfgFile = ArchiveTools.CheckFileName(filename, ".CFG");
                     string cfgName = "";
 
@@ -108,24 +108,24 @@ namespace COMTRADEArchive
                         if (!isEvent)
                         {
                             // The main file is moved first. If a later companion move fails, the
-                            // files are left split between source and target, and the catch still
-                            // reports false.
+                            // catch logs it and the result stays true, so the report rows follow
+                            // the main file.
                             File.Move(filename, targetPath);
-                            File.Move(cfgFile, cfgName);
+                            wasMoved = true;
+                            if (cfgFile.Length > 0) File.Move(cfgFile, cfgName);
                             if (hdrFile.Length > 0) File.Move(hdrFile, hdrName);
                             if (infFile.Length > 0) File.Move(infFile, infName);
                             if (serFile.Length > 0) File.Move(serFile, serName);
-                            wasMoved = true;
                         }
                         else
                         {
                             //copy the files
                             File.Copy(filename, targetPath);
-                            File.Copy(cfgFile, cfgName);
+                            wasMoved = true;
+                            if (cfgFile.Length > 0) File.Copy(cfgFile, cfgName);
                             if (hdrFile.Length > 0) File.Copy(hdrFile, hdrName);
                             if (infFile.Length > 0) File.Copy(infFile, infName);
                             if (serFile.Length > 0) File.Copy(serFile, serName);
-                            wasMoved = true;
                         }
                     }
                     else
@@ -160,7 +160,7 @@ namespace COMTRADEArchive
         /// <summary>
         /// Builds, and creates where needed, the dated event folder for a record. It returns ""
         /// when the record is not judged an event, when the year or month cannot be read, or when
-        /// eventType is neither 1 nor 2. In those cases the caller uses "" as the target folder.
+        /// eventType is neither 1 nor 2. In those cases the caller copies nothing.
         /// </summary>
         private static string GetArchiveDirectory(string outputDirectory, string filename, int eventType)
         {
@@ -450,8 +450,8 @@ namespace COMTRADEArchive
 
         /// <summary>
         /// Sums three phasors from fixed fault fields 48/49, 51/52 and 54/55, given as magnitude
-        /// then angle. For example, 1 at 0 degrees three times gives 3 at 0 degrees. Any unparsable
-        /// field makes double.Parse throw.
+        /// then angle, with '.' decimals whatever the machine's culture. For example, 1 at 0 degrees
+        /// three times gives 3 at 0 degrees. Any unparsable field makes double.Parse throw.
         /// </summary>
         private static Tuple<double, double> Calculate3I0(string[] faultElements)
         {
@@ -459,19 +459,19 @@ namespace COMTRADEArchive
             string currentDataAngle = faultElements[49];
             currentData = currentData.Trim();
             currentDataAngle = currentDataAngle.Trim();
-            Tuple<double, double> tuple1 = ConvertToRectangular(double.Parse(currentData), double.Parse(currentDataAngle));
+            Tuple<double, double> tuple1 = ConvertToRectangular(double.Parse(currentData, CultureInfo.InvariantCulture), double.Parse(currentDataAngle, CultureInfo.InvariantCulture));
 
             string Ia = faultElements[51];
             string IaAngle = faultElements[52];
             Ia = Ia.Trim();
             IaAngle = IaAngle.Trim();
-            Tuple<double, double> tuple2 = ConvertToRectangular(double.Parse(Ia), double.Parse(IaAngle));
+            Tuple<double, double> tuple2 = ConvertToRectangular(double.Parse(Ia, CultureInfo.InvariantCulture), double.Parse(IaAngle, CultureInfo.InvariantCulture));
 
             string Ib = faultElements[54];
             string IbAngle = faultElements[55];
             Ib = Ib.Trim();
             IbAngle = IbAngle.Trim();
-            Tuple<double, double> tuple3 = ConvertToRectangular(double.Parse(Ib), double.Parse(IbAngle));
+            Tuple<double, double> tuple3 = ConvertToRectangular(double.Parse(Ib, CultureInfo.InvariantCulture), double.Parse(IbAngle, CultureInfo.InvariantCulture));
 
             double newx = tuple1.Item1 + tuple2.Item1 + tuple3.Item1;
             double newy = tuple1.Item2 + tuple2.Item2 + tuple3.Item2;
@@ -504,7 +504,7 @@ namespace COMTRADEArchive
                 string currentString = fileTypeList[columnIndex].Trim();
                 bool success;
                 double int_compareValue;
-                success = double.TryParse(currentString, out int_compareValue);
+                success = double.TryParse(currentString, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out int_compareValue);
                 if (success)
                 {
                     if (int_compareValue > commandNumber) condition = true;
@@ -610,7 +610,7 @@ namespace COMTRADEArchive
                         // fileInformation ends with the comma before the quoted filename, so
                         // appending the magnitude and re-splitting puts 3I0 in the last element.
                         // That element was previously the empty string after that comma.
-                        fileInformation += polarTuple.Item1.ToString();
+                        fileInformation += polarTuple.Item1.ToString(CultureInfo.InvariantCulture);
                         faultElements = fileInformation.Split(new Char[] { ',' });
 
                         string message = "Caluclated 310 for line group " + preFaultElements[1];
@@ -1087,7 +1087,7 @@ namespace COMTRADEArchive
                                     pathNames.Add(remainingEntry);
                                 }
 
-                                if (currentTargetPath != remainingEntry)
+                                if (!pathNames.Contains(remainingEntry))
                                 {
                                     currentFileCount++;
                                     currentTargetPath = remainingEntry;
@@ -1097,11 +1097,8 @@ namespace COMTRADEArchive
                             }
                         }
 
-                        // One bucket per distinct recording path, in first-seen order. Rows are
-                        // then routed with pathNames.IndexOf. The first pass checks only against
-                        // the previous path, so a path that appears again after a different one is
-                        // added twice. IndexOf still returns the first copy, which leaves the
-                        // later bucket empty.
+                        // One bucket per distinct recording path, in first-seen order, wherever
+                        // its rows stand. Rows are then routed with pathNames.IndexOf.
                         for (int j = 0; j < currentFileCount; j++)
                         {
                             listOfPreFaults.Add(new List<string>());
@@ -1170,7 +1167,8 @@ namespace COMTRADEArchive
 
                             // A record's rows are evaluated only when all three reports hold the
                             // same number of rows for it. Otherwise the counts are logged and the
-                            // record's rows are left out of the rewritten reports.
+                            // record's rows are left out of the rewritten reports, whose totals
+                            // then differ, so the reports are not rewritten.
                             if ((listOfFaults[k].Count == listOfPreFaults[k].Count) && (listOfPreFaults[k].Count == listOfChannels[k].Count))
                             {
 
@@ -1270,7 +1268,7 @@ namespace COMTRADEArchive
                                             // Equipment Event. Their report paths are left
                                             // pointing at the source.
                                             string getActualPath = GetArchiveDirectory(pathName, pathNames[k], isEvent);
-                                            addToList = MoveCOMTRADERecord(pathNames[k], getActualPath, true);
+                                            if (getActualPath.Length > 0) addToList = MoveCOMTRADERecord(pathNames[k], getActualPath, true);
                                         }
 
                                         // Both branches add the same rows, so a record's rows are
@@ -1302,6 +1300,9 @@ namespace COMTRADEArchive
                                     //inconcistent line names detected
                                     string exceptionMessage = DateTime.Now.ToString() + "," + "\"" + fileName + "\"" + ",Offshew Detected: line group names not aligned";
                                     myException.Add(exceptionMessage);
+                                    updatedFaultReport.AddRange(listOfFaults[k]);
+                                    updatedPrefaultReport.AddRange(listOfPreFaults[k]);
+                                    updatedChannelReport.AddRange(listOfChannels[k]);
                                 }
 
                             }
@@ -1323,6 +1324,9 @@ namespace COMTRADEArchive
                             string fileName = pathNames[k].Substring(pathNames[k].LastIndexOf("\\") + 1, pathNames[k].Length - (pathNames[k].LastIndexOf("\\") + 1));
                             string exceptionMessage = DateTime.Now.ToString() + "," + "\"" + fileName + "\"" + ",CFA Inner Exception " + exc.Message;
                             myException.Add(exceptionMessage);
+                            updatedFaultReport.AddRange(listOfFaults[k]);
+                            updatedPrefaultReport.AddRange(listOfPreFaults[k]);
+                            updatedChannelReport.AddRange(listOfChannels[k]);
                         }
                     }
                 }
@@ -1384,12 +1388,11 @@ namespace COMTRADEArchive
                 {
                     if (activity.Count > 0)
                     {
-                        string dataTime = DateTime.Now.ToString();
+                        string dataTime = DateTime.Now.ToString(CultureInfo.InvariantCulture);
 
-                        // Rebuilds the log timestamp as yyMMdd and HHmmss from
-                        // DateTime.ToString(). This assumes a month/day/year date and h:mm:ss with
-                        // an optional AM/PM marker. For example "3/7/2024 1:05:09 PM" gives 240307
-                        // and 130509.
+                        // Rebuilds the log timestamp as yyMMdd and HHmmss from the invariant
+                        // "MM/dd/yyyy HH:mm:ss", whatever the machine's culture. For example
+                        // "03/07/2024 13:05:09" gives 240307 and 130509.
                         string[] seperation = dataTime.Split(new Char[] { ' ' });
                         string[] date = seperation[0].Split(new Char[] { '/' });
                         string[] time = seperation[1].Split(new Char[] { ':' });

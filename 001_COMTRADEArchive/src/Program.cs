@@ -114,13 +114,11 @@ namespace COMTRADEArchive
                                 string finalFileTime = "";
                                 int iniTarget = 0;
                                 // CA.INI holds one "StationName,Date" line per station. It is read
-                                // fully and then deleted, and every line is appended back
-                                // afterwards, so a crash between the delete and the rewrite loses
-                                // all stored times.
+                                // fully, and deleted and rewritten line by line only after the
+                                // copy, so a failed copy leaves the stored times as they were.
                                 if (System.IO.File.Exists(iniFile))
                                 {
                                     string[] lines = System.IO.File.ReadAllLines(iniFile);
-                                    System.IO.File.Delete(iniFile);
                                     foreach (string lin in lines)
                                     {
                                         // StationName,Date
@@ -153,6 +151,7 @@ namespace COMTRADEArchive
                                     finalFileTime = CopyClass.CopyFiles(args[1], args[2], "01/01/1970 01:00:00");
                                     StationsList.Add(Tuple.Create(args[1], finalFileTime));
                                 }
+                                System.IO.File.Delete(iniFile);
                                 foreach (Tuple<string, string> stations in StationsList)
                                 {
                                     // Entries are joined with "\n" only, and the file is rebuilt

@@ -9,8 +9,8 @@ using Xunit;
 namespace COMTRADEArchive.Tests
 {
     /// <summary>
-    /// Runs the built program as a process in a fresh working folder, and calls its own
-    /// (internal and private) methods by reflection.
+    /// Runs the built program as a process in a fresh working folder, under a day-first culture
+    /// with ',' decimals, and calls its own (internal and private) methods by reflection.
     /// </summary>
     static class Archive
     {
@@ -33,6 +33,7 @@ namespace COMTRADEArchive.Tests
                 RedirectStandardOutput = true,
             };
             info.EnvironmentVariables["MONO_IOMAP"] = "all";
+            info.EnvironmentVariables["LANG"] = "de_DE.UTF-8";
             using (Process p = Process.Start(info))
             {
                 string output = p.StandardOutput.ReadToEnd();

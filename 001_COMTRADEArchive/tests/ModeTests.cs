@@ -16,29 +16,39 @@ namespace COMTRADEArchive.Tests
         public void MoveArchivesListedRecordingsAndRewritesTheList()
         {
             string root = NewFolder(), data = root + "/data", twice = data + "/2019-12/2019-12";
-            const string D = "191205,000000000,-5,TSOC,R4,TRIP";
+            const string D = "191205,000000000,-5,TSOC,R4,TRIP", F = "191206,000000000,-5,TSOC,R5,TRIP", G = "191207,000000000,-5,TSOC,R6,TRIP";
             Recording(data, A, "DAT", "CFG", "HDR", "INF");
-            Recording(data, B, "DAT", "CFG");
+            Recording(data, B, "DAT", "HDR");
             Recording(data, C, "DAT", "CFG");
             Recording(twice, D, "DAT", "CFG", "HDR");
+            Recording(twice, F, "DAT", "INF");
+            Recording(twice, G, "DAT", "CFG");
+            // G cannot be moved down a folder: a folder stands in its place.
+            Directory.CreateDirectory($"{data}/2019-12/{G}.DAT");
             File.WriteAllLines(root + "/LIST.csv", new[] {
                 "STATION,PRIORITY,DATE,FILE",
                 $"TSOA,1,10/16/2019,\"{data}\\{A}.DAT\"",
                 $"TSOB,2,11/01/2019,\"{data}\\{B}.DAT\"",
                 $"TSOB,0,11/02/2019,\"{data}\\{C}.DAT\"",
-                $"TSOC,1,12/05/2019,\"{data}\\2019-12\\2019-12\\{D}.DAT\"" });
+                $"TSOC,1,12/05/2019,\"{data}\\2019-12\\2019-12\\{D}.DAT\"",
+                $"TSOC,1,12/06/2019,\"{data}\\2019-12\\2019-12\\{F}.DAT\"",
+                $"TSOC,1,12/07/2019,\"{data}\\2019-12\\2019-12\\{G}.DAT\"" });
 
             Run(root, "Move", "LIST.csv");
 
             AssertFiles(data + "/2019-10", A, "DAT", "CFG", "HDR", "INF");
-            AssertFiles(data + "/2019-11", B, "DAT", "CFG");
+            AssertFiles(data + "/2019-11", B, "DAT", "HDR");
             AssertFiles(data + "/2019-12", D, "DAT", "CFG", "HDR");
-            Assert.Empty(Directory.GetFiles(twice));
+            AssertFiles(data + "/2019-12", F, "DAT", "INF");
+            AssertFiles(twice, G, "DAT");
+            Assert.Equal(2, Directory.GetFiles(twice).Length);
             Assert.Equal(new[] {
                 "STATION,PRIORITY,DATE,FILE",
                 $"TSOA,1,10/16/2019,\"{data}\\2019-10\\{A}.DAT\"",
                 $"TSOB,2,11/01/2019,\"{data}\\2019-11\\{B}.DAT\"",
-                $"TSOC,1,12/05/2019,\"{data}\\2019-12\\{D}.DAT\"" }, File.ReadAllLines(root + "/LIST.csv"));
+                $"TSOC,1,12/05/2019,\"{data}\\2019-12\\{D}.DAT\"",
+                $"TSOC,1,12/06/2019,\"{data}\\2019-12\\{F}.DAT\"",
+                $"TSOC,1,12/07/2019,\"{data}\\2019-12\\2019-12\\{G}.DAT\"" }, File.ReadAllLines(root + "/LIST.csv"));
         }
 
         [Fact]
@@ -50,20 +60,23 @@ namespace COMTRADEArchive.Tests
             var fault = new[] { string.Join(",", new[] { "Station", "LineGroup" }.Concat(Enumerable.Range(2, 54).Select(i => "F" + i))) + ",Filename" }.ToList();
             var prefault = new[] { "Station,LineGroup,F2,F3,PhaseA,PhaseB,Filename" }.ToList();
             var channels = new[] { "Station,LineGroup,C2,C3,C4,C5,C6,C7,C8,C9,C10,C11,Filename" }.ToList();
-            // A: 3I0 of 1500, a system event; B: 3I0 of 30, no event; C: 1500 with a channel in use, an equipment event.
-            foreach (var (name, amps, channel) in new[] { (A, "500", "0"), (B, "10", "0"), (C, "500", "3") })
-            {
-                Recording(data, name, "DAT", "CFG", "HDR");
-                string path = $",\"{data}\\{name}.DAT\"";
-                foreach (string group in new[] { "L1", "L2" })
+            // A: 3I0 of 1500, a system event; B: 3I0 of 900.75, no event; C: 1500 with a channel in use, an equipment event;
+            // D: no event, with no .CFG; P: an event whose name is no COMNAME; E: no event, but its channel rows name other line groups.
+            const string D = "191103,101010000,-5,TSOB,RELAY4,TRIP", E = "191104,101010000,-5,TSOB,RELAY5,TRIP";
+            string P = "REC" + System.Guid.NewGuid().ToString("N");
+            var records = new[] { (A, "500", "0", "CFG"), (B, "300.25", "0", "CFG"), (C, "500", "3", "CFG"), (D, "10", "0", "INF"), (P, "500", "0", "CFG"), (E, "10", "0", "CFG") };
+            // The rows of one record are not next to each other: each line group lists every record.
+            foreach (string group in new[] { "L1", "L2" })
+                foreach (var (name, amps, channel, companion) in records)
                 {
+                    Recording(data, name, "DAT", companion, "HDR");
+                    string path = $",\"{data}\\{name}.DAT\"";
                     string[] f = Enumerable.Repeat("0", 56).ToArray();
                     f[0] = "STN"; f[1] = group; f[48] = f[51] = f[54] = amps;
                     fault.Add(string.Join(",", f) + path);
                     prefault.Add($"STN,{group},a,b,Normal,Normal" + path);
-                    channels.Add($"STN,{group},0,0,0,0,0,0,0,0,0,{channel}" + path);
+                    channels.Add($"STN,{(name == E ? "X" : "")}{group},0,0,0,0,0,0,0,0,0,{channel}" + path);
                 }
-            }
             File.WriteAllLines(input + "/DME_FAULT_REPORT.DIG", fault);
             File.WriteAllLines(input + "/DME_PREFAULT_REPORT.DIG", prefault);
             File.WriteAllLines(input + "/DME_CHANNELS_REPORT.DIG", channels);
@@ -73,16 +86,20 @@ namespace COMTRADEArchive.Tests
             Run(root, "MoveWW", input, nonEvent, events);
 
             AssertFiles(nonEvent, B, "DAT", "CFG", "HDR");
+            AssertFiles(nonEvent, D, "DAT", "INF", "HDR");
             Assert.False(File.Exists($"{data}/{B}.DAT"));
             AssertFiles(events + "/DME_Events/2019/TSOA/2019-10/System Event", A, "DAT", "CFG", "HDR");
             AssertFiles(events + "/DME_Events/2019/TSOB/2019-11/Equipment Event", C, "DAT", "CFG", "HDR");
             AssertFiles(data, A, "DAT", "CFG", "HDR");
+            AssertFiles(data, P, "DAT", "CFG", "HDR");
+            Assert.False(File.Exists($"/{P}.DAT"));
+            AssertFiles(data, E, "DAT", "CFG", "HDR");
             foreach (string report in Directory.GetFiles(input))
             {
                 string[] rows = File.ReadAllLines(report);
-                Assert.Equal(7, rows.Length);
-                Assert.Equal(2, rows.Count(r => r.EndsWith($"\"{nonEvent}\\{B}.DAT\"")));
-                Assert.Equal(2, rows.Count(r => r.EndsWith($"\"{data}\\{A}.DAT\"")));
+                Assert.Equal(13, rows.Length);
+                foreach (string kept in new[] { $"{nonEvent}\\{B}", $"{nonEvent}\\{D}", $"{data}\\{A}", $"{data}\\{P}", $"{data}\\{E}" })
+                    Assert.Equal(2, rows.Count(r => r.EndsWith($"\"{kept}.DAT\"")));
             }
             Assert.Contains("Copying record to Event folder " + A + ".DAT", File.ReadAllLines(Directory.GetFiles(logs, "*,MoveWW,*").Single()));
         }
@@ -108,6 +125,11 @@ namespace COMTRADEArchive.Tests
 
             Assert.Equal(new[] { C + ".CFG" }, Directory.GetFiles(dest).Select(Path.GetFileName));
             Assert.Equal(station + ",11/02/2019 10:10:10.000", File.ReadAllLines(root + "/CA.INI")[1]);
+
+            // A copy that fails leaves the stored times as they were.
+            Recording(station, "191103,101010000,-5,TSOB,RELAY4,TRIP", "CFG");
+            Run(root, "Copy", station, root + "/missing");
+            Assert.Equal(new[] { "OTHER,01/01/2019 00:00:00", station + ",11/02/2019 10:10:10.000" }, File.ReadAllLines(root + "/CA.INI"));
         }
 
         [Fact]
@@ -119,7 +141,7 @@ namespace COMTRADEArchive.Tests
             Recording(input, Triggered, "DAT");
             File.WriteAllText(input + "/STN_20210317_REPORT.txt", "");
             File.WriteAllText(input + "/STN_20210317_HIS.txt", "");
-            File.WriteAllText(root + "/CA_TRIGS.txt", "TRIGS=notrig");
+            File.WriteAllText(root + "/CA_TRIGS.txt", "TRIGS=test, notrig,");
 
             Run(root, "MoveCN", input, dest);
 
@@ -141,7 +163,7 @@ namespace COMTRADEArchive.Tests
             Recording(input, Triggered, "DAT");
             Recording(input, Log, "LOG");
             Recording(input, Excluded, "LOG");
-            File.WriteAllText(root + "/CA_TRIGS.txt", "TRIGS=notrig");
+            File.WriteAllText(root + "/CA_TRIGS.txt", "TRIGS=test, notrig,");
             File.WriteAllText(root + "/CA_Logs.txt", "LOG=" + logs);
             File.WriteAllText(root + "/CA_Exclued.txt", "EX=stn2.log");
 
@@ -164,7 +186,7 @@ namespace COMTRADEArchive.Tests
             Recording(folder, A, "DAT");
             Recording(folder, Triggered, "DAT");
             Recording(sd + "/top", Triggered, "DAT");
-            File.WriteAllText(root + "/CA_TRIGS.txt", "TRIGS=notrig");
+            File.WriteAllText(root + "/CA_TRIGS.txt", "TRIGS=test, notrig,");
 
             Run(root, "CleanSD", sd);
 

@@ -57,6 +57,9 @@ namespace COMTRADEArchive.Tests
             Assert.Equal(root + "\\2019-11\\B,WWD.DAT", Call("ArchiveTools", "ArchiveCreator", root + "\\B.DAT", "11/01/2019", log));
             AssertFiles(root + "/2019-11", "B,WWD", "DAT", "CFG");
             Assert.Equal("", Call("ArchiveTools", "ArchiveCreator", root + "\\C.DAT", "11/01/2019", log));
+            Recording(root, "D", "CFG");
+            Assert.Equal(root + "\\2019-10\\D.CFG", Call("ArchiveTools", "ArchiveCreator", root + "\\D.CFG", "10/16/2019", log));
+            AssertFiles(root + "/2019-10", "D", "CFG");
             Assert.False(File.Exists(log));
         }
 
@@ -96,7 +99,7 @@ namespace COMTRADEArchive.Tests
         {
             Assert.Equal("2021", Call("MoveCN", "GetYearOrMonthTXT", "STN_20210317_REPORT.txt", 0));
             Assert.Equal("03", Call("MoveCN", "GetYearOrMonthTXT", "STN_X_20210317_REPORT.txt", 1));
-            Assert.Equal(Error, Call("MoveCN", "GetYearOrMonthTXT", "STN_20210317.txt", 0));
+            Assert.Equal("2021", Call("MoveCN", "GetYearOrMonthTXT", "STN_20210317.txt", 0));
             Assert.Equal(Error, Call("MoveCN", "GetYearOrMonthTXT", "STN_20211317_REPORT.txt", 0));
             Assert.Equal(Error, Call("MoveCN", "GetYearOrMonthTXT", "STN_19700317_REPORT.txt", 0));
             Assert.Equal("/o\\STN_20210317_his.DIG", Call("MoveCN", "ChangeExtension", "/o\\STN_20210317_his.txt"));
