@@ -201,10 +201,10 @@ namespace COMTRADEArchive
                 try
                 {
 
-                    //10/16/2019 02:28:39
+                    //10/16/2019 02:28:39: the folder takes the year without the time.
                     string[] temp = fileDate.Split('/');
                     temp[0] = temp[0].Trim();
-                    string tempDate = temp[2] + "-" + temp[0];
+                    string tempDate = temp[2].Split(' ')[0] + "-" + temp[0];
 
 
                     int directoryIndex = filename.LastIndexOf("\\");

@@ -33,15 +33,14 @@ namespace COMTRADEArchive.Legacy
                                 {
                                     DateTime dt;
                                     string filename = file.Substring(file.LastIndexOf('\\') + 1);
-                                    // The name is cut to 16 characters before looking for the '.',
-                                    // so the length check below is met only by names whose '.' is
-                                    // still within the first 16 characters.
+                                    // The '.' is looked for in the whole name, so the length check
+                                    // below passes over longer names instead of failing on them.
+                                    int cfgPeriodIndex = filename.LastIndexOf('.');
+                                    string cfgName = filename.Substring(0, cfgPeriodIndex);
                                     if (filename.Length > 16)
                                     {
                                         filename = filename.Substring(0, 16);
                                     }
-                                    int cfgPeriodIndex = filename.LastIndexOf('.');
-                                    string cfgName = filename.Substring(0, cfgPeriodIndex);
                                     string currentExtension = file.Substring(file.LastIndexOf('.'));
                                     string datFile = file;
                                     currentExtension = currentExtension.ToUpper();
@@ -68,18 +67,16 @@ namespace COMTRADEArchive.Legacy
                                                 System.IO.File.AppendAllText(errorFile, writeExc);
                                                 dt = DateTime.Parse(ArchiveTools.GetYearOrMonth(@cfgName, 0) + "-01-01 00:00:00");
                                             }
-                                            // The second field of the name is parsed as a count.
-                                            // Each unit adds 30 min × 1000 in ticks, i.e. 0.5 s of
-                                            // real time: a value of 7200 adds 3600 s, one hour
-                                            // past midnight of January 1.
+                                            // The month field of the name is parsed as a count. Each unit
+                                            // adds 0.5 s of real time: a value of 7200 adds 3600 s,
+                                            // one hour past midnight of January 1.
                                             int offsetSeconds = Int32.Parse(ArchiveTools.GetYearOrMonth(@cfgName, 1));
-                                            Int64 offsetSecondsFull = (Int64)(TimeSpan.TicksPerMinute * 30L) * offsetSeconds * 1000;
+                                            Int64 offsetSecondsFull = TimeSpan.TicksPerMillisecond * 500L * offsetSeconds;
                                             TimeSpan tmSp = TimeSpan.FromTicks(offsetSecondsFull);
                                             dt = dt.Date + tmSp;
-                                            // "hh" is the 12-hour clock with no AM/PM. Only the
-                                            // month/day/year part is used afterwards to pick the
-                                            // archive folder.
-                                            dateTime = dt.ToString("MM/dd/yyyy hh:mm:ss");
+                                            // Only the month/day/year part is used afterwards to
+                                            // pick the archive folder.
+                                            dateTime = dt.ToString("MM/dd/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture);
 
                                             // Assumes a four-character extension such as ".CFG"
                                             // and builds the DAT name in upper case.
@@ -110,10 +107,13 @@ namespace COMTRADEArchive.Legacy
                                                     // Both files are first renamed into a year-month
                                                     // subfolder next to the source, then moved to the
                                                     // same relative place under destinationDirectory.
-                                                    MoveAssociatedFiles(directoryCFGName, destinationDirectory);
-                                                    MoveAssociatedFiles(directoryDATName, destinationDirectory);
-                                                    string writeSuccess = "Archived Series: " + cfgName + ", New Location: " + destinationDirectory + "\n";
-                                                    System.IO.File.AppendAllText(successFile, writeSuccess);
+                                                    // Both moves run ('&'); success is logged only if
+                                                    // both went through, failures are in the error log.
+                                                    if (MoveAssociatedFiles(directoryCFGName, destinationDirectory) & MoveAssociatedFiles(directoryDATName, destinationDirectory))
+                                                    {
+                                                        string writeSuccess = "Archived Series: " + cfgName + ", New Location: " + destinationDirectory + "\n";
+                                                        System.IO.File.AppendAllText(successFile, writeSuccess);
+                                                    }
                                                 }
 
                                             }
@@ -127,7 +127,7 @@ namespace COMTRADEArchive.Legacy
                                 }
                                 else
                                 {
-                                    string writeFailure = "The file '" + file + "' could not be moved. Please provide the option to rename files.";
+                                    string writeFailure = "The file '" + file + "' could not be moved. Please provide the option to rename files.\n";
                                     System.IO.File.AppendAllText(errorFile, writeFailure);
                                 }
                             }
@@ -155,18 +155,16 @@ namespace COMTRADEArchive.Legacy
         }
         /// <summary>
         /// Moves an archived file to destinationDirectory plus its own year-month folder and name,
-        /// then moves its INF (for a CFG) or HDR (for a DAT) sibling if one is found.
+        /// then moves its INF (for a CFG) or HDR (for a DAT) sibling if one is found. Returns true
+        /// when all of that was done.
         /// </summary>
-        public static void MoveAssociatedFiles(string filename, string destinationDirectory)
+        public static bool MoveAssociatedFiles(string filename, string destinationDirectory)
         {
-            // LastIndexOf starting at index 255 searches backward from there; a path shorter than
-            // 256 characters throws ArgumentOutOfRange here, outside the try, so the exception
-            // reaches the caller's catch.
-            int lastindex = filename.LastIndexOf("\\", 255);
-            // The part kept starts at the last '\' within the first 256 characters. For
-            // "...\2019-10\X.CFG" it is "\X.CFG", so the target folder ends up equal to
-            // destinationDirectory itself.
-            string directoryPath = destinationDirectory + filename.Substring(lastindex, filename.Length - lastindex);
+            int lastindex = filename.LastIndexOf("\\");
+            // The part kept starts at the '\' before the year-month folder. For
+            // "...\2019-10\X.CFG" it is "\2019-10\X.CFG", so the target folder ends up as
+            // destinationDirectory\2019-10.
+            string directoryPath = destinationDirectory + filename.Substring(filename.LastIndexOf("\\", lastindex - 1));
             string directory = filename.Substring(0, lastindex);
             directoryPath = directoryPath.Substring(0, directoryPath.LastIndexOf('\\'));
             try
@@ -182,7 +180,7 @@ namespace COMTRADEArchive.Legacy
                     // length check.
                     if (System.IO.Path.GetFileName(filename).Length > 16)
                     { 
-                        MoveCN.MoveAssociatedFiles(filename, destinationDirectory);
+                        return MoveCN.MoveAssociatedFiles(filename, destinationDirectory);
                     }
                     else
                     {
@@ -196,11 +194,9 @@ namespace COMTRADEArchive.Legacy
                             testString = filename.Substring(0, filename.LastIndexOf('.'));
                             others = testString;
                             testString += ".INF";
-                            // The sibling is looked for next to the original path. Because the CFG
-                            // was already moved and renamed, CheckFileName cannot find a '.' in
-                            // the remaining path stem unless the folder name has one, so it
-                            // throws.
-                            others = ArchiveTools.CheckFileName(others, ".INF");
+                            // The sibling is looked for next to the original path, where it still
+                            // is; CheckFileName swaps the extension of the full name.
+                            others = ArchiveTools.CheckFileName(filename, ".INF");
                         }
                         if (extension == ".DAT")
                         {
@@ -209,12 +205,13 @@ namespace COMTRADEArchive.Legacy
                             testString += ".HDR";
                             // The mixed-case ".HDr" matches the exact casing first and then its
                             // lower-case form ".hdr".
-                            others = ArchiveTools.CheckFileName(others, ".HDr");
+                            others = ArchiveTools.CheckFileName(filename, ".HDr");
                         }
                         if (others.Length > 0)
                         {
                             System.IO.File.Move(others, directoryPath + others.Substring(lastindex, others.Length - lastindex));
                         }
+                        return true;
                     }
                 }
             }
@@ -225,6 +222,7 @@ namespace COMTRADEArchive.Legacy
                 string errorFile = currentDirectory + "\\ErrorLog.txt";
                 System.IO.File.AppendAllText(errorFile, writeEx);
             }
+            return false;
         }
 
         

@@ -24,43 +24,43 @@ namespace COMTRADEArchive.Legacy
                         try
                         {
                             // The recording name must contain at least five commas; other files
-                            // are logged as not movable, with no newline after the message.
+                            // are logged as not movable.
                             int renameFilesCheck = FileOperations.DetermineRename(file);
                             if (renameFilesCheck == 1)
                             {
                                 DateTime dt;
                                 string filename = file.Substring(file.LastIndexOf('\\') + 1);
+                                // The '.' is looked for in the whole name; only the logged name is
+                                // cut to 16 characters.
+                                int cfgPeriodIndex = filename.LastIndexOf('.');
+                                string cfgName = filename.Substring(0, cfgPeriodIndex);
                                 if (filename.Length > 16)
                                 {
                                     filename = filename.Substring(0, 16);
                                 }
-                                int cfgPeriodIndex = filename.LastIndexOf('.');
-                                string cfgName = filename.Substring(0, cfgPeriodIndex);
                                 string currentExtension = file.Substring(file.LastIndexOf('.'));
                                 string datFile = file;
                                 currentExtension = currentExtension.ToUpper();
                                 if (currentExtension == ".CFG")
                                 {
-                                    // cfgName was cut to at most 16 characters, and the '.' must
-                                    // lie inside them, so it is always shorter than 16 and this
-                                    // branch cannot be entered.
+                                    // Names longer than 16 characters before the '.' are this
+                                    // class's; shorter ones are MoveCD's.
                                     if (cfgName.Length > 16)
                                     {
 
+                                        // The date and the offset are read from the original name,
+                                        // before cfgName is rebuilt from the year and station.
+                                        dt = DateTime.Parse(ArchiveTools.GetYearOrMonth(@cfgName, 1) + "/01/" + ArchiveTools.GetYearOrMonth(@cfgName, 0), System.Globalization.CultureInfo.InvariantCulture);
+                                        int offsetSeconds = Int32.Parse(ArchiveTools.GetYearOrMonth(@cfgName, 2));
                                         string stationName = ArchiveTools.GetStationName(@cfgName);
                                         cfgName = ArchiveTools.GetYearOrMonth(@cfgName, 0) + stationName;
                                         cfgName = cfgName.ToUpper();
-                                        // GetYearOrMonth is called again on the rebuilt cfgName
-                                        // (year plus station), not on the original name.
-                                        dt = DateTime.Parse(ArchiveTools.GetYearOrMonth(@cfgName, 1) + "/01/" + ArchiveTools.GetYearOrMonth(@cfgName, 0));
-                                        int offsetSeconds = Int32.Parse(ArchiveTools.GetYearOrMonth(@cfgName, 2));
 
-                                        // Same 0.5-second-per-unit offset as in MoveCD: 30 min ×
-                                        // 1000 ticks for each unit.
-                                        Int64 offsetSecondsFull = (Int64)(TimeSpan.TicksPerMinute * 30L) * offsetSeconds * 1000;
+                                        // Same 0.5-second-per-unit offset as in MoveCD.
+                                        Int64 offsetSecondsFull = TimeSpan.TicksPerMillisecond * 500L * offsetSeconds;
                                         TimeSpan tmSp = TimeSpan.FromTicks(offsetSecondsFull);
                                         dt = dt.Date + tmSp;
-                                        string dateTime = dt.ToString("MM/dd/yyyy hh:mm:ss");
+                                        string dateTime = dt.ToString("MM/dd/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture);
 
                                         datFile = ArchiveTools.CheckFileName(file, ".DAT");
                                         string directoryCFGName = ArchiveTools.ArchiveCreator(file, dateTime, "Cannot archive - CFG name error");
@@ -83,12 +83,15 @@ namespace COMTRADEArchive.Legacy
                                             }
                                             else
                                             {
-                                                MoveAssociatedFiles(directoryCFGName, destinationDirectory);
-                                                MoveAssociatedFiles(directoryDATName, destinationDirectory);
-                                                // Logs the name cut to 16 characters, not the full
+                                                // Both moves run ('&'); success is logged only if both
+                                                // went through, failures are in the error log. It logs
+                                                // the name cut to 16 characters, not the full
                                                 // recording name.
-                                                string writeSuccess = "Archived Series: " + filename + ", New Location: " + destinationDirectory + "\n";
-                                                System.IO.File.AppendAllText(successFile, writeSuccess);
+                                                if (MoveAssociatedFiles(directoryCFGName, destinationDirectory) & MoveAssociatedFiles(directoryDATName, destinationDirectory))
+                                                {
+                                                    string writeSuccess = "Archived Series: " + filename + ", New Location: " + destinationDirectory + "\n";
+                                                    System.IO.File.AppendAllText(successFile, writeSuccess);
+                                                }
                                             }
 
                                         }
@@ -102,7 +105,7 @@ namespace COMTRADEArchive.Legacy
                             }
                             else
                             {
-                                string writeFailure = "The file '" + file + "' could not be moved. Please provide the option to rename files.";
+                                string writeFailure = "The file '" + file + "' could not be moved. Please provide the option to rename files.\n";
                                 System.IO.File.AppendAllText(errorFile, writeFailure);
                             }
                         }
@@ -127,13 +130,13 @@ namespace COMTRADEArchive.Legacy
             }
         }
         /// <summary>
-        /// Same as MoveCD.MoveAssociatedFiles without the name-length redirect; the same
-        /// 256-character limit on LastIndexOf applies.
+        /// Same as MoveCD.MoveAssociatedFiles without the name-length redirect: the file keeps its
+        /// year-month folder under destinationDirectory, and true is returned when all was moved.
         /// </summary>
-        public static void MoveAssociatedFiles(string filename, string destinationDirectory)
+        public static bool MoveAssociatedFiles(string filename, string destinationDirectory)
         {
-            int lastindex = filename.LastIndexOf("\\", 255);
-            string directoryPath = destinationDirectory + filename.Substring(lastindex, filename.Length - lastindex);
+            int lastindex = filename.LastIndexOf("\\");
+            string directoryPath = destinationDirectory + filename.Substring(filename.LastIndexOf("\\", lastindex - 1));
             string directory = filename.Substring(0, lastindex);
             directoryPath = directoryPath.Substring(0, directoryPath.LastIndexOf('\\'));
             try
@@ -155,19 +158,20 @@ namespace COMTRADEArchive.Legacy
                         testString = filename.Substring(0, filename.LastIndexOf('.'));
                         others = testString;
                         testString += ".INF";
-                        others = ArchiveTools.CheckFileName(others, ".INF");
+                        others = ArchiveTools.CheckFileName(filename, ".INF");
                     }
                     if (extension == ".DAT")
                     {
                         testString = filename.Substring(0, filename.LastIndexOf('.'));
                         others = testString;
                         testString += ".HDR";
-                        others = ArchiveTools.CheckFileName(others, ".HDr");
+                        others = ArchiveTools.CheckFileName(filename, ".HDr");
                     }
                     if (others.Length > 0)
                     {
                         System.IO.File.Move(others, directoryPath + others.Substring(lastindex, others.Length - lastindex));
                     }
+                    return true;
                 }
             }
             catch (Exception ex)
@@ -177,6 +181,7 @@ namespace COMTRADEArchive.Legacy
                 string errorFile = currentDirectory + "\\ErrorLog.txt";
                 System.IO.File.AppendAllText(errorFile, writeEx);
             }
+            return false;
         }
     }
 }

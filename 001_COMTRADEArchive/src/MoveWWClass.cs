@@ -16,10 +16,10 @@ namespace COMTRADEArchive.Legacy
             string errorFile = currentDirectory + "\\ErrorLog.txt";
             if(dateVar == 1)
             {
-                // The date must hold two '/'. The month is always prefixed with '0', so
-                // "10/16/2019" gives the folder "2019-010"; both branches build the same string.
+                // The date must hold two '/'. A one-digit month is padded with '0', so
+                // "1/16/2019" gives the folder "2019-01"; both branches build the same string.
                 string[] temp = date.Split('/');
-                temp[0] = '0' + temp[0];
+                temp[0] = temp[0].PadLeft(2, '0');
                 string tempDate = temp[2] + "-" + temp[0];
                 if (temp[0].Length > 2)
                 {
@@ -37,16 +37,16 @@ namespace COMTRADEArchive.Legacy
                     string[] listFiles = System.IO.Directory.GetFiles(directory);
                     foreach(string listfile in listFiles)
                     {
-                        // A file name with no '.' throws here and ends the scan of the whole
-                        // folder through the outer catch.
-                        string extension = listfile.Substring(listfile.LastIndexOf("."));
+                        // A file name with no '.' has an empty extension and is passed over.
+                        string extension = System.IO.Path.GetExtension(listfile);
                         extension = extension.ToUpper();
                         if (extension == ".CSV")
                         {
                             if (System.IO.File.Exists(listfile))
                             {
                                 string[] lines = System.IO.File.ReadAllLines(listfile);
-                                string[] noheaderLines = new string[(lines.Length - 1)];
+                                // An empty list has no header either, and so no rows.
+                                string[] noheaderLines = new string[Math.Max(lines.Length - 1, 0)];
                                 for (int i = 0; i < noheaderLines.Length; i++)
                                 {
                                     noheaderLines[i] = lines[i + 1];
@@ -70,28 +70,21 @@ namespace COMTRADEArchive.Legacy
                                             string filename = ArchiveTools.ArchiveCreator(lineVals[2], lineVals[3], qualifier);
                                             if (filename.Length > 0)
                                             {
-                                                // The first row is taken as the starting value only
-                                                // if it archived; if row 0 failed, finalDate stays
-                                                // empty and the comparison below throws on
-                                                // finalDates[1], which the catch ignores.
-                                                if (counter == 0)
+                                                // The first row that archived gives the starting
+                                                // value, whether or not row 0 did.
+                                                if (finalDate.Length == 0)
                                                 {
                                                     finalDate = lineVals[3];
                                                 }
 
                                                 string writeSuccess = lineVals[0] + "," + lineVals[3] + "\n";
                                                 System.IO.File.AppendAllText(successFile, writeSuccess);
-                                                // Splitting the date field on ',' expects date and
-                                                // time joined by a comma inside the field. A date
-                                                // with no comma leaves dates[1] missing, the
-                                                // comparison throws, and finalDate keeps its earlier
-                                                // value.
-                                                string[] dates = lineVals[3].Split(',');
-                                                string[] finalDates = finalDate.Split(',');
+                                                // The whole date field is compared, as the comma
+                                                // split of the row leaves no comma inside it.
                                                 try
                                                 {
-                                                    long l1 = GetUNIXTime(dates[0] + ' ' + dates[1]);
-                                                    long l2 = GetUNIXTime(finalDates[0] + ' ' + finalDates[1]);
+                                                    long l1 = GetUNIXTime(lineVals[3]);
+                                                    long l2 = GetUNIXTime(finalDate);
                                                     if (l1> l2)
                                                     {
                                                         finalDate = lineVals[3];
@@ -100,6 +93,7 @@ namespace COMTRADEArchive.Legacy
                                                 catch (Exception ex)
                                                 {
                                                     string er = ex.Message;
+                                                    System.IO.File.AppendAllText(errorFile, "Exception: " + er + "\n");
                                                 }
                                             }
                                             else
@@ -141,15 +135,15 @@ namespace COMTRADEArchive.Legacy
             }
         }
         /// <summary>
-        /// Seconds from 1970-01-01 with no time-zone adjustment; any text that fails to parse gives
-        /// 0, so it never counts as later.
+        /// Seconds from 1970-01-01 with no time-zone adjustment, from a month-first date in the
+        /// invariant culture; any text that fails to parse gives 0, so it never counts as later.
         /// </summary>
         static long GetUNIXTime(string filetime)
         {
             DateTime unixOrigin = new DateTime(1970, 1, 1,0, 0, 0, 0);
 
             long unixNow = 0;
-            bool convSuccess = DateTime.TryParse(filetime, out DateTime dt);
+            bool convSuccess = DateTime.TryParse(filetime, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out DateTime dt);
             if (convSuccess)
             {
                 unixNow = (long)(dt - unixOrigin).TotalSeconds;
