@@ -192,20 +192,18 @@ namespace COMTRADEArchive.Legacy
                         if (extension == ".CFG")
                         {
                             testString = filename.Substring(0, filename.LastIndexOf('.'));
-                            others = testString;
                             testString += ".INF";
                             // The sibling is looked for next to the original path, where it still
-                            // is; CheckFileName swaps the extension of the full name.
-                            others = ArchiveTools.CheckFileName(filename, ".INF");
+                            // is.
+                            others = ArchiveTools.CheckFileName(testString, ".INF");
                         }
                         if (extension == ".DAT")
                         {
                             testString = filename.Substring(0, filename.LastIndexOf('.'));
-                            others = testString;
                             testString += ".HDR";
                             // The mixed-case ".HDr" matches the exact casing first and then its
                             // lower-case form ".hdr".
-                            others = ArchiveTools.CheckFileName(filename, ".HDr");
+                            others = ArchiveTools.CheckFileName(testString, ".HDr");
                         }
                         if (others.Length > 0)
                         {

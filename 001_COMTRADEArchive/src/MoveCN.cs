@@ -156,16 +156,14 @@ namespace COMTRADEArchive.Legacy
                     if (extension == ".CFG")
                     {
                         testString = filename.Substring(0, filename.LastIndexOf('.'));
-                        others = testString;
                         testString += ".INF";
-                        others = ArchiveTools.CheckFileName(filename, ".INF");
+                        others = ArchiveTools.CheckFileName(testString, ".INF");
                     }
                     if (extension == ".DAT")
                     {
                         testString = filename.Substring(0, filename.LastIndexOf('.'));
-                        others = testString;
                         testString += ".HDR";
-                        others = ArchiveTools.CheckFileName(filename, ".HDr");
+                        others = ArchiveTools.CheckFileName(testString, ".HDr");
                     }
                     if (others.Length > 0)
                     {

@@ -55,7 +55,6 @@ namespace COMTRADEArchive.Legacy
                                 {
                                     string successFile = currentDirectory + "\\SuccessLog.txt";
                                     string finalDate = "";
-                                    int counter = 0;
                                     foreach (string line in noheaderLines)
                                     {
                                         try
@@ -108,7 +107,6 @@ namespace COMTRADEArchive.Legacy
                                             string writeEx = "Exception: " + s + "\n";
                                             System.IO.File.AppendAllText(errorFile, writeEx);
                                         }
-                                        counter++;
                                     }
                                     // Uses the first field of the first data row as the key,
                                     // paired with the latest date seen among rows that archived.
