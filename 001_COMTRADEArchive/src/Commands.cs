@@ -1,7 +1,7 @@
 namespace COMTRADEArchive
 {
     /// <summary>
-    /// Plain data holder for one rule line of DME_Commands.INI, read by MoveWWClass.2.cs.
+    /// Plain data holder for one rule line of DME_Commands.INI, read by MoveWWClass.cs.
     /// </summary>
     class Commands
     {
