@@ -19,8 +19,8 @@ namespace COMTRADEArchive
             {
                 foreach (string trig in triggers)
                 {
-                    string test = dirSplit[dirSplit.Length - 1].ToUpper();
-                    if (test.Contains(trig))
+                    string tag = dirSplit[dirSplit.Length - 1].ToUpper();
+                    if (tag.Contains(trig))
                     {
                         flag = false;
                     }
@@ -66,11 +66,11 @@ namespace COMTRADEArchive
 
                     foreach (string dir in directories)
                     {
-                        string[] directories100 = System.IO.Directory.GetDirectories(dir);
+                        string[] subDirectories = System.IO.Directory.GetDirectories(dir);
 
-                        foreach (string dir100 in directories100)
+                        foreach (string subDirectory in subDirectories)
                         {
-                            string[] files = System.IO.Directory.GetFiles(dir100);
+                            string[] files = System.IO.Directory.GetFiles(subDirectory);
                             foreach (string file in files)
                             {
                                 try
@@ -78,19 +78,19 @@ namespace COMTRADEArchive
                                     string filenameNoDirectory = System.IO.Path.GetFileName(file);
                                     // Only names with five or more commas are treated as
                                     // recordings.
-                                    int test500 = FileOperations.DetermineRename(filenameNoDirectory);
+                                    int renameFilesCheck = FileOperations.DetermineRename(filenameNoDirectory);
 
-                                    if (test500 == 1)
+                                    if (renameFilesCheck == 1)
                                     {
                                         bool flag = CheckTrigger(filenameNoDirectory, triggers);
                                         if (!flag)
                                         {
-                                            string sourcePath = dir100 + "\\No_Trip\\";
+                                            string noTripPath = subDirectory + "\\No_Trip\\";
 
-                                            if (System.IO.Directory.Exists(sourcePath))
+                                            if (System.IO.Directory.Exists(noTripPath))
                                             {
-                                                sourcePath += filenameNoDirectory;
-                                                System.IO.File.Move(file, sourcePath);
+                                                noTripPath += filenameNoDirectory;
+                                                System.IO.File.Move(file, noTripPath);
                                             }
                                             else
                                             {
@@ -98,9 +98,9 @@ namespace COMTRADEArchive
                                                 // trailing '\'. An existing target file makes Move
                                                 // throw, which is logged for that file with no
                                                 // newline.
-                                                System.IO.Directory.CreateDirectory(sourcePath);
-                                                sourcePath += filenameNoDirectory;
-                                                System.IO.File.Move(file, sourcePath);
+                                                System.IO.Directory.CreateDirectory(noTripPath);
+                                                noTripPath += filenameNoDirectory;
+                                                System.IO.File.Move(file, noTripPath);
                                             }
                                         }
                                     }
