@@ -26,7 +26,7 @@ namespace COMTRADEArchive
             List<string> SummaryFile = new List<string>();
             List<string> Exclusions = new List<string>();
             string sLog = "";
-            string LogLine = "";
+            string LogFile = "";
             string Diagnostic = "";
             if (File.Exists(CE_Triggers))
             {
@@ -492,8 +492,8 @@ namespace COMTRADEArchive
                                                         // Trigger matching is delegated to CheckTrigger with
                                                         // the upper-cased list from CA_TRIGS.txt. When that
                                                         // file is absent the list is empty.
-                                                        bool exists = ArchiveTools.CheckTrigger(tempfile, Triggers, 1);
-                                                        if (exists)
+                                                        bool noTrigger = ArchiveTools.CheckTrigger(tempfile, Triggers, 1);
+                                                        if (noTrigger)
                                                         {
                                                             //Exists in top folder
                                                             //Move FILE to directory specified
@@ -537,7 +537,7 @@ namespace COMTRADEArchive
                                                         // No_Trig subfolder of the same month, keeping them
                                                         // apart from triggered records while staying in the
                                                         // same date and station tree.
-                                                        if (!exists)
+                                                        if (!noTrigger)
                                                         {
                                                             //Create no trigger folder
                                                             string notr = subMonthDir + "\\No_Trig";
@@ -624,8 +624,8 @@ namespace COMTRADEArchive
                                                     {
                                                         Directory.CreateDirectory(subMonthDir);
 
-                                                        bool exists = ArchiveTools.CheckTrigger(tempfile, Triggers, 1);
-                                                        if (exists)
+                                                        bool noTrigger = ArchiveTools.CheckTrigger(tempfile, Triggers, 1);
+                                                        if (noTrigger)
                                                         {
                                                             //Exists in top folder
                                                             //Move FILE to directory specified
@@ -665,7 +665,7 @@ namespace COMTRADEArchive
                                                                 }
                                                             }
                                                         }
-                                                        if (!exists)
+                                                        if (!noTrigger)
                                                         {
                                                             //Create no trigger folder
                                                             string notr = subMonthDir + "\\No_Trig";
@@ -729,8 +729,8 @@ namespace COMTRADEArchive
                                                     string subMonthDir = SubStatDir + "\\" + fullDate;
                                                     Directory.CreateDirectory(subMonthDir);
 
-                                                    bool exists = ArchiveTools.CheckTrigger(tempfile, Triggers, 1);
-                                                    if (exists)
+                                                    bool noTrigger = ArchiveTools.CheckTrigger(tempfile, Triggers, 1);
+                                                    if (noTrigger)
                                                     {
                                                         //Exists in top folder
                                                         //Move FILE to directory specified
@@ -770,7 +770,7 @@ namespace COMTRADEArchive
                                                             }
                                                         }
                                                     }
-                                                    if (!exists)
+                                                    if (!noTrigger)
                                                     {
                                                         //Create no trigger folder
                                                         string notr = subMonthDir + "\\No_Trig";
@@ -837,8 +837,8 @@ namespace COMTRADEArchive
                                                 string subMonthDir = SubStatDir + "\\" + fullDate;
                                                 Directory.CreateDirectory(subMonthDir);
 
-                                                bool exists = ArchiveTools.CheckTrigger(tempfile, Triggers, 1);
-                                                if (exists)
+                                                bool noTrigger = ArchiveTools.CheckTrigger(tempfile, Triggers, 1);
+                                                if (noTrigger)
                                                 {
                                                     //Exists in top folder
                                                     //Move FILE to directory specified
@@ -878,7 +878,7 @@ namespace COMTRADEArchive
                                                         }
                                                     }
                                                 }
-                                                if (!exists)
+                                                if (!noTrigger)
                                                 {
                                                     //Create no trigger folder
                                                     string notr = subMonthDir + "\\No_Trig";
@@ -959,8 +959,8 @@ namespace COMTRADEArchive
                                             string fullDate = Year_level + "-" + month_level;
                                             string subMonthDir = SubStatDir + "\\" + fullDate;
                                             Directory.CreateDirectory(subMonthDir);
-                                            bool exists = ArchiveTools.CheckTrigger(tempfile, Triggers, 1);
-                                            if (exists)
+                                            bool noTrigger = ArchiveTools.CheckTrigger(tempfile, Triggers, 1);
+                                            if (noTrigger)
                                             {
                                                 //Exists in top folder
                                                 //Move FILE to directory specified
@@ -1000,7 +1000,7 @@ namespace COMTRADEArchive
                                                     }
                                                 }
                                             }
-                                            if (!exists)
+                                            if (!noTrigger)
                                             {
                                                 //Create no trigger folder
                                                 string notr = subMonthDir + "\\No_Trig";
@@ -1166,8 +1166,8 @@ namespace COMTRADEArchive
                         // incoming files are expected to use: date, time, zone, server, IED name,
                         // station code and the .LOG extension. The full path is rooted at the
                         // folder read from CA_Logs.txt.
-                        LogLine = sLog + "\\" + tempDate + "," + tempTime + ",-5t,PollingServer,Archiver,MeldeRen.LOG";
-                        File.WriteAllLines(LogLine, SummaryFile.ToArray());
+                        LogFile = sLog + "\\" + tempDate + "," + tempTime + ",-5t,PollingServer,Archiver,MeldeRen.LOG";
+                        File.WriteAllLines(LogFile, SummaryFile);
                     }
                 }
             }

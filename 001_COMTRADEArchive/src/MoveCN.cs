@@ -168,19 +168,19 @@ namespace COMTRADEArchive
             if (filenameSplit.Length != 0)
             {
                 // Get the last part of the filename, where it'll check for a trigger
-                string txtName = "";
+                string tag = "";
 
                 // For "REC,TRIPX.dat" the checked text is "TRIPX".
-                txtName = filenameSplit[filenameSplit.Length - 1];
+                tag = filenameSplit[filenameSplit.Length - 1];
                 // Check each trigger type and record if we have a result.
-                txtName = txtName.ToUpper();
+                tag = tag.ToUpper();
                 // Triggers are uppercased when loaded, and the name is uppercased above, so the
                 // match ignores case. Any single match is enough.
                 foreach (string txtTrig in triggers)
                 {
                     // Empty triggers, for example from a trailing comma in the trigger file, were
                     // dropped when it was read, since every string contains one.
-                    if (txtName.Contains(txtTrig))
+                    if (tag.Contains(txtTrig))
                     {
                         result = false;
                     }
@@ -199,13 +199,13 @@ namespace COMTRADEArchive
         public static int MoveFiles(string currentDirectory, string destinationDirectory)
         {
             // Get log and trigger file paths
-            string csvpath = System.IO.Directory.GetCurrentDirectory();
+            string workingDirectory = System.IO.Directory.GetCurrentDirectory();
             // Same log file as CSVFileReader. Whichever of the two runs second deletes the first
             // one's log.
-            string errorFile = csvpath + "\\ErrorLog.txt";
+            string errorFile = workingDirectory + "\\ErrorLog.txt";
             // An optional trigger file read from the working directory. Without it, no file goes
             // to No_Trip.
-            string trigFile = csvpath + "\\CA_TRIGS.txt";
+            string trigFile = workingDirectory + "\\CA_TRIGS.txt";
             List<string> triggers = new List<string>();
 
             // Initialize the trigger library, incase a user doesn't know about all the trigger types.
@@ -302,13 +302,13 @@ namespace COMTRADEArchive
                                         string checkDateDir = currentArchiveDirectory + "\\" + checkDate;
 
                                         // Implementing sub folders
-                                        bool trigger = CheckTrigger(filenameNoDir, triggers, 0);
+                                        bool noTrigger = CheckTrigger(filenameNoDir, triggers, 0);
 
                                         // Make sure date folder exists
                                         if (Directory.Exists(checkDateDir))
                                         {
                                             // if no trigger was found, store it in the root date folder
-                                            if (trigger == true)
+                                            if (noTrigger)
                                             {
                                                 // Find previously saved file name and move there.
                                                 // Put in an exception because if it fails, we don't need to revert
@@ -365,7 +365,7 @@ namespace COMTRADEArchive
                                                 }
                                             }
                                             // If this file matched a trigger, save it in the No_Trip folder.
-                                            if (trigger == false)
+                                            if (!noTrigger)
                                             {
                                                 // new check variable and new directory creator
                                                 checkDateDir += "\\No_Trip";
@@ -491,7 +491,7 @@ namespace COMTRADEArchive
                                             Directory.CreateDirectory(checkDateDir);
                                             // Implementing sub folders
                                             // if no trigger was found, store it in the root date folder
-                                            if (trigger == true)
+                                            if (noTrigger)
                                             {
                                                 // Find previously saved file name and move there.
                                                 // Put in an exception because if it fails, we don't need to revert
@@ -545,7 +545,7 @@ namespace COMTRADEArchive
                                                 }
                                             }
                                             // If this file matched a trigger, save it in the No_Trip folder.
-                                            if (trigger == false)
+                                            if (!noTrigger)
                                             {
                                                 // new check variable and new directory creator
                                                 checkDateDir += "\\No_Trip";
@@ -620,7 +620,7 @@ namespace COMTRADEArchive
                                     if (monthDir != "Cannot extract date or month")
                                     {
                                         // Implementing sub folders
-                                        bool trigger = CheckTrigger(filenameNoDir, triggers, 0);
+                                        bool noTrigger = CheckTrigger(filenameNoDir, triggers, 0);
 
                                         // Find directory that includes both date and year to archive this file accordingly
                                         string checkDate = directoryYear + "-" + monthDir;
@@ -633,7 +633,7 @@ namespace COMTRADEArchive
 
                                         // Implementing sub folders
                                         // if no trigger was found, store it in the root date folder
-                                        if (trigger == true)
+                                        if (noTrigger)
                                         {
                                             // Find previously saved file name and move there.
                                             // Put in an exception because if it fails, we don't need to revert
@@ -687,7 +687,7 @@ namespace COMTRADEArchive
                                             }
                                         }
                                         // If this file matched a trigger, save it in the No_Trip folder.
-                                        if (trigger == false)
+                                        if (!noTrigger)
                                         {
                                             // new check variable and new directory creator
                                             checkDateDir += "\\No_Trip";
@@ -754,9 +754,6 @@ namespace COMTRADEArchive
                         }
                         else if (extention == "TXT")
                         {
-                            // Create new empty directory
-                            string newDirectory = "";
-
                             // For control network files, or TXT, we need to create, move, then delete.
                             if (fileToCheck.Contains('_'))
                             {
