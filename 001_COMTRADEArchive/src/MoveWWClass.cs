@@ -22,7 +22,7 @@ namespace COMTRADEArchive
         private static bool MoveCOMTRADERecord(string filename, string outputPath, bool isEvent)
         {
             bool wasMoved = false;
-            int switchVar = 0;
+            int fileMissing = 0;
             String wwd_filename;
 
             string portableFilename;
@@ -54,7 +54,7 @@ namespace COMTRADEArchive
                     //test if it exists
                     if (!File.Exists(wwd_filename))
                     {
-                        switchVar = 1;
+                        fileMissing = 1;
                     }
                     else
                     {
@@ -62,8 +62,8 @@ namespace COMTRADEArchive
                         portableFilename = filename.Substring(filename.LastIndexOf("\\") + 1);
                     }
                 }
-                //This switch variable attemps to see if it can find a file with or without a ,WWD extension
-                if (switchVar == 0)
+                //fileMissing tells whether a file was found with or without a ,WWD extension
+                if (fileMissing == 0)
                 {
                     string targetPath = outputPath + "\\" + portableFilename;
                     // Companion files are resolved from the source name, and each is moved or copied
@@ -503,11 +503,11 @@ namespace COMTRADEArchive
             {
                 string currentString = fileTypeList[columnIndex].Trim();
                 bool success;
-                double int_compareValue;
-                success = double.TryParse(currentString, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out int_compareValue);
+                double compareValue;
+                success = double.TryParse(currentString, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out compareValue);
                 if (success)
                 {
-                    if (int_compareValue > commandNumber) condition = true;
+                    if (compareValue > commandNumber) condition = true;
                 }
             }
             else
@@ -515,11 +515,11 @@ namespace COMTRADEArchive
             {
                 string currentString = fileTypeList[columnIndex].Trim();
                 bool success;
-                int int_compareValue;
-                success = int.TryParse(currentString, out int_compareValue);
+                int compareValue;
+                success = int.TryParse(currentString, out compareValue);
                 if (success)
                 {
-                    if (int_compareValue >= commandNumber) condition = true;
+                    if (compareValue >= commandNumber) condition = true;
                 }
             }
             else
@@ -527,11 +527,11 @@ namespace COMTRADEArchive
             {
                 string currentString = fileTypeList[columnIndex].Trim();
                 bool success;
-                int int_compareValue;
-                success = int.TryParse(currentString, out int_compareValue);
+                int compareValue;
+                success = int.TryParse(currentString, out compareValue);
                 if (success)
                 {
-                    if (int_compareValue < commandNumber) condition = true;
+                    if (compareValue < commandNumber) condition = true;
                 }
             }
             else
@@ -539,11 +539,11 @@ namespace COMTRADEArchive
             {
                 string currentString = fileTypeList[columnIndex].Trim();
                 bool success;
-                int int_compareValue;
-                success = int.TryParse(currentString, out int_compareValue);
+                int compareValue;
+                success = int.TryParse(currentString, out compareValue);
                 if (success)
                 {
-                    if (int_compareValue <= commandNumber) condition = true;
+                    if (compareValue <= commandNumber) condition = true;
                 }
             }
             else
@@ -564,7 +564,7 @@ namespace COMTRADEArchive
 
             return isEvent;
         }
-        private static int EvaluateParameters(List<string> faultArr, List<string> prefaultArr, List<string> healthArr, List<Commands> commandList, string faultReport, string preFaultReport, string channelReport)
+        private static int EvaluateParameters(List<string> faultArr, List<string> prefaultArr, List<string> healthArr, List<Commands> commandList, string faultHeader, string preFaultHeader, string channelHeader)
         {
             int dimensions = faultArr.Count;
             int isEvent = 0;
@@ -574,22 +574,22 @@ namespace COMTRADEArchive
             // appended, so the 3I0 column sits where the appended magnitude lands in
             // faultElements. For example "Station,Line,...,Filename" becomes
             // "Station,Line,...,3I0,".
-            faultReport = faultReport.Substring(0, faultReport.LastIndexOf("Filename"));
-            faultReport += "3I0,";
+            faultHeader = faultHeader.Substring(0, faultHeader.LastIndexOf("Filename"));
+            faultHeader += "3I0,";
 
 
             for (int j = 0; j < dimensions; j++)
             {
-                string faultstring = healthArr[j].ToString();
-                string preFaultstring = prefaultArr[j].ToString();
-                string currentStream = faultArr[j].ToString();
+                string healthRow = healthArr[j];
+                string preFaultRow = prefaultArr[j];
+                string faultRow = faultArr[j];
 
-                int first_quote = currentStream.IndexOf('"');
-                string fileInformation = currentStream.Substring(0, first_quote);
-                string remainingEntry = currentStream.Substring(currentStream.IndexOf('"'));
+                int first_quote = faultRow.IndexOf('"');
+                string fileInformation = faultRow.Substring(0, first_quote);
+                string remainingEntry = faultRow.Substring(faultRow.IndexOf('"'));
                 string[] faultElements = fileInformation.Split(new Char[] { ',' });
-                string[] healthElements = faultstring.Split(new Char[] { ',' });
-                string[] preFaultElements = preFaultstring.Split(new Char[] { ',' });
+                string[] healthElements = healthRow.Split(new Char[] { ',' });
+                string[] preFaultElements = preFaultRow.Split(new Char[] { ',' });
 
 
                 faultElements[0] = faultElements[0].Trim();
@@ -618,26 +618,26 @@ namespace COMTRADEArchive
                         message = "3I0 Value: " + polarTuple.Item1.ToString();
                         activity.Add(message);
 
-                        List<int> tempList = new List<int>();
+                        List<int> ruleResults = new List<int>();
 
                         foreach (Commands cmd in commandList)
                         {
-                            string reportDown = "";
+                            string reportHeader = "";
                             List<string> workingList = new List<string>();
 
                             if (cmd.fileType == "FAULT")
                             {
-                                reportDown = faultReport;
+                                reportHeader = faultHeader;
                                 workingList.AddRange(faultElements);
                             }
                             if (cmd.fileType == "PREFAULT")
                             {
-                                reportDown = preFaultReport;
+                                reportHeader = preFaultHeader;
                                 workingList.AddRange(preFaultElements);
                             }
                             if (cmd.fileType == "CHANNEL")
                             {
-                                reportDown = channelReport;
+                                reportHeader = channelHeader;
                                 workingList.AddRange(healthElements);
                             }
                             //Determine if double operator
@@ -665,21 +665,21 @@ namespace COMTRADEArchive
                                     doubleCommands.Add(tempCommand);
                                 }
 
-                                List<int> circuitValue = new List<int>();
+                                List<int> conditionResults = new List<int>();
 
                                 foreach (Commands command in doubleCommands)
                                 {
-                                    if (reportDown.Contains(command.columnName))
+                                    if (reportHeader.Contains(command.columnName))
                                     {
                                         // The column index is the number of commas before "name,"
                                         // in the header. For example, in "A,B,C,", column C has
                                         // two commas before it and so gives index 2. A name found
                                         // by Contains but never followed by a comma makes IndexOf
                                         // return -1, and Substring then throws.
-                                        int index_AmpCol = reportDown.IndexOf(command.columnName + ",");
-                                        string reportString = reportDown.Substring(0, index_AmpCol);
-                                        int remCircuit = reportString.Count<char>(x => x == ',');
-                                        int value = ReadCommand(workingList, remCircuit, command);
+                                        int columnStart = reportHeader.IndexOf(command.columnName + ",");
+                                        string reportString = reportHeader.Substring(0, columnStart);
+                                        int columnIndex = reportString.Count(x => x == ',');
+                                        int value = ReadCommand(workingList, columnIndex, command);
                                         if (value == 2)
                                         {
                                             message = "Equipment event detected for line group " + preFaultElements[1];
@@ -703,14 +703,14 @@ namespace COMTRADEArchive
                                             // a system event (1) into an equipment event (2) for
                                             // this line group. These indexes are fixed and do not
                                             // depend on the headers.
-                                            int value1 = ReadCommand(tempChannelList, 11, overrideCommand);
+                                            int channelOverride = ReadCommand(tempChannelList, 11, overrideCommand);
                                             overrideCommand.fileType = "PREFAULT";
                                             overrideCommand.command = "ABNORMAL";
                                             overrideCommand.number = "0";
                                             int overridePhaseA = ReadCommand(tempPrefaultList, 4, overrideCommand);
                                             int overridePhaseB = ReadCommand(tempPrefaultList, 5, overrideCommand);
 
-                                            if ((value1 == 2) || (overridePhaseA == 2) || (overridePhaseB == 2))
+                                            if ((channelOverride == 2) || (overridePhaseA == 2) || (overridePhaseB == 2))
                                             {
                                                 value = 2;
                                                 message = "Equipment event detected, changing system event to equipment event for line group " + preFaultElements[1];
@@ -724,37 +724,37 @@ namespace COMTRADEArchive
                                             }
 
                                         }
-                                        circuitValue.Add(value);
+                                        conditionResults.Add(value);
                                     }
                                 }
                                 // A compound rule counts only when every sub-condition whose
                                 // column was found gives 1 or 2. If 1 and 2 both appear, both are
-                                // added to tempList. If no column matched, circuitValue is empty,
-                                // 0 == 0 holds, and nothing is added.
-                                int checkInt = 0;
-                                foreach (int val in circuitValue)
+                                // added to ruleResults. If no column matched, conditionResults is
+                                // empty, 0 == 0 holds, and nothing is added.
+                                int metCount = 0;
+                                foreach (int val in conditionResults)
                                 {
-                                    if (val == 1 || val == 2) checkInt++;
+                                    if (val == 1 || val == 2) metCount++;
                                 }
 
-                                if (checkInt == circuitValue.Count)
+                                if (metCount == conditionResults.Count)
                                 {
-                                    if (circuitValue.Contains(1)) tempList.Add(1);
-                                    if (circuitValue.Contains(2)) tempList.Add(2);
+                                    if (conditionResults.Contains(1)) ruleResults.Add(1);
+                                    if (conditionResults.Contains(2)) ruleResults.Add(2);
                                 }
                                 else
                                 {
-                                    tempList.Add(0);
+                                    ruleResults.Add(0);
                                 }
                             }
                             else
                             {
-                                if (reportDown.Contains(cmd.columnName))
+                                if (reportHeader.Contains(cmd.columnName))
                                 {
-                                    int index_AmpCol = reportDown.IndexOf(cmd.columnName + ",");
-                                    string reportString = reportDown.Substring(0, index_AmpCol);
-                                    int remCircuit = reportString.Count<char>(x => x == ',');
-                                    int value = ReadCommand(workingList, remCircuit, cmd);
+                                    int columnStart = reportHeader.IndexOf(cmd.columnName + ",");
+                                    string reportString = reportHeader.Substring(0, columnStart);
+                                    int columnIndex = reportString.Count(x => x == ',');
+                                    int value = ReadCommand(workingList, columnIndex, cmd);
                                     if (value == 2)
                                     {
                                         message = "Equipment event detected for line group " + preFaultElements[1];
@@ -773,14 +773,14 @@ namespace COMTRADEArchive
                                         overrideCommand.fileType = "CHANNEL";
                                         overrideCommand.command = "GT";
                                         overrideCommand.number = "0";
-                                        int value1 = ReadCommand(tempChannelList, 11, overrideCommand);
+                                        int channelOverride = ReadCommand(tempChannelList, 11, overrideCommand);
                                         overrideCommand.fileType = "PREFAULT";
                                         overrideCommand.command = "ABNORMAL";
                                         overrideCommand.number = "0";
                                         int overridePhaseA = ReadCommand(tempPrefaultList, 4, overrideCommand);
                                         int overridePhaseB = ReadCommand(tempPrefaultList, 5, overrideCommand);
 
-                                        if ((value1 == 2) || (overridePhaseA == 2) || (overridePhaseB == 2))
+                                        if ((channelOverride == 2) || (overridePhaseA == 2) || (overridePhaseB == 2))
                                         {
                                             value = 2;
                                             message = "Equipment event detected, changing system event to equipment event for line group " + preFaultElements[1];
@@ -794,7 +794,7 @@ namespace COMTRADEArchive
 
                                     }
 
-                                    tempList.Add(value);
+                                    ruleResults.Add(value);
                                 }
                             }
                         }
@@ -803,9 +803,9 @@ namespace COMTRADEArchive
                         // Within a line group, a system event (1) takes precedence over an
                         // equipment event (2). A group that yields only zeros, or nothing at all,
                         // adds nothing.
-                        if (tempList.Contains(1) && !(tempList.Contains(2))) lineGroupVals.Add(1);
-                        if (tempList.Contains(2) && !(tempList.Contains(1))) lineGroupVals.Add(2);
-                        if (tempList.Contains(1) && tempList.Contains(2)) lineGroupVals.Add(1);
+                        if (ruleResults.Contains(1) && !(ruleResults.Contains(2))) lineGroupVals.Add(1);
+                        if (ruleResults.Contains(2) && !(ruleResults.Contains(1))) lineGroupVals.Add(2);
+                        if (ruleResults.Contains(1) && ruleResults.Contains(2)) lineGroupVals.Add(1);
 
                     }
                     else
@@ -846,16 +846,16 @@ namespace COMTRADEArchive
 
             for (int j = 0; j < fault.Count; j++)
             {
-                string faultstring = health[j].ToString();
-                string preFaultstring = preFault[j].ToString();
-                string currentStream = fault[j].ToString();
+                string healthRow = health[j];
+                string preFaultRow = preFault[j];
+                string faultRow = fault[j];
 
-                int first_quote = currentStream.IndexOf('"');
-                string fileInformation = currentStream.Substring(0, first_quote);
-                string remainingEntry = currentStream.Substring(currentStream.IndexOf('"'));
+                int first_quote = faultRow.IndexOf('"');
+                string fileInformation = faultRow.Substring(0, first_quote);
+                string remainingEntry = faultRow.Substring(faultRow.IndexOf('"'));
                 string[] faultElements = fileInformation.Split(new Char[] { ',' });
-                string[] healthElements = faultstring.Split(new Char[] { ',' });
-                string[] preFaultElements = preFaultstring.Split(new Char[] { ',' });
+                string[] healthElements = healthRow.Split(new Char[] { ',' });
+                string[] preFaultElements = preFaultRow.Split(new Char[] { ',' });
 
                 if (faultElements[1] == preFaultElements[1] && preFaultElements[1] == healthElements[1])
                 {
@@ -935,7 +935,7 @@ namespace COMTRADEArchive
         public static void MultipleCSVFileReader(string inputDirectory, string nonEventDirectory, string eventDirectory, int DMEMode)
         {
             string workingDirectory = System.IO.Directory.GetCurrentDirectory();
-            string exceptionPath = workingDirectory + "\\CA_Logs.txt";
+            string logSettingsFile = workingDirectory + "\\CA_Logs.txt";
             string logPath = "";
 
 
@@ -959,9 +959,9 @@ namespace COMTRADEArchive
 
             // The first line of CA_Logs.txt supplies the log folder, taken as the text after its
             // last '='. Without it, no log files are written.
-            if (File.Exists(exceptionPath))
+            if (File.Exists(logSettingsFile))
             {
-                string[] path = File.ReadAllLines(exceptionPath);
+                string[] path = File.ReadAllLines(logSettingsFile);
                 if (path.Length >= 1)
                 {
                     string pathString = path[0];
@@ -1068,14 +1068,14 @@ namespace COMTRADEArchive
                 {
                     if ((tempPreFaultList.Count == tempFaultList.Count) && (tempFaultList.Count == tempChannelList.Count))
                     {
-                        foreach (string currentStream in tempPreFaultList)
+                        foreach (string preFaultRow in tempPreFaultList)
                         {
 
-                            if (currentStream.Contains('"'))
+                            if (preFaultRow.Contains('"'))
                             {
-                                var first_quote = currentStream.IndexOf('"');
-                                var fileInformation = currentStream.Substring(0, first_quote);
-                                var remainingEntry = currentStream.Substring(currentStream.IndexOf('"'));
+                                var first_quote = preFaultRow.IndexOf('"');
+                                var fileInformation = preFaultRow.Substring(0, first_quote);
+                                var remainingEntry = preFaultRow.Substring(preFaultRow.IndexOf('"'));
                                 string[] currentFile = fileInformation.Split(new Char[] { ',' });
                                 remainingEntry = remainingEntry.Trim();
                                 remainingEntry = remainingEntry.Trim(new char[] { '"' });
@@ -1106,40 +1106,40 @@ namespace COMTRADEArchive
                             listOfChannels.Add(new List<string>());
                         }
 
-                        for (int currentStreamCount = 0; currentStreamCount < tempPreFaultList.Count; currentStreamCount++)
+                        for (int rowIndex = 0; rowIndex < tempPreFaultList.Count; rowIndex++)
                         {
-                            string currentStream = tempPreFaultList[currentStreamCount];
+                            string preFaultRow = tempPreFaultList[rowIndex];
 
-                            if (currentStream != null)
+                            if (preFaultRow != null)
                             {
                                 // Row 0 is treated as the header. It goes straight to the updated
                                 // reports so it stays the first line when they are rewritten.
-                                if (currentStreamCount != 0)
+                                if (rowIndex != 0)
                                 {
                                     // A row with no quote makes IndexOf return -1, and Substring
                                     // throws. This aborts the whole routing loop through the outer
                                     // catch.
-                                    var first_quote = currentStream.IndexOf('"');
-                                    var fileInformation = currentStream.Substring(0, first_quote);
-                                    var remainingEntry = currentStream.Substring(currentStream.IndexOf('"'));
+                                    var first_quote = preFaultRow.IndexOf('"');
+                                    var fileInformation = preFaultRow.Substring(0, first_quote);
+                                    var remainingEntry = preFaultRow.Substring(preFaultRow.IndexOf('"'));
                                     string[] currentFile = fileInformation.Split(new Char[] { ',' });
                                     remainingEntry = remainingEntry.Trim();
                                     remainingEntry = remainingEntry.Trim(new char[] { '"' });
 
-                                    int getIndex = pathNames.IndexOf(remainingEntry);
+                                    int bucket = pathNames.IndexOf(remainingEntry);
 
                                     // Rows are paired by index across the three de-duplicated
                                     // lists. This assumes that duplicate removal left the same
                                     // rows aligned in each report.
-                                    listOfFaults[getIndex].Add(tempFaultList[currentStreamCount]);
-                                    listOfPreFaults[getIndex].Add(tempPreFaultList[currentStreamCount]);
-                                    listOfChannels[getIndex].Add(tempChannelList[currentStreamCount]);
+                                    listOfFaults[bucket].Add(tempFaultList[rowIndex]);
+                                    listOfPreFaults[bucket].Add(tempPreFaultList[rowIndex]);
+                                    listOfChannels[bucket].Add(tempChannelList[rowIndex]);
                                 }
                                 else
                                 {
-                                    updatedFaultReport.Add(tempFaultList[currentStreamCount]);
-                                    updatedChannelReport.Add(tempChannelList[currentStreamCount]);
-                                    updatedPrefaultReport.Add(tempPreFaultList[currentStreamCount]);
+                                    updatedFaultReport.Add(tempFaultList[rowIndex]);
+                                    updatedChannelReport.Add(tempChannelList[rowIndex]);
+                                    updatedPrefaultReport.Add(tempPreFaultList[rowIndex]);
                                 }
                             }
                         }
@@ -1210,13 +1210,13 @@ namespace COMTRADEArchive
                                                 // after the closing quote is dropped.
                                                 for (int g = 0; g < listOfPreFaults[k].Count; g++)
                                                 {
-                                                    string prior = listOfPreFaults[k][g].Substring(0, listOfPreFaults[k][g].IndexOf('"'));
-                                                    string upToDate = listOfPreFaults[k][g].Substring(listOfPreFaults[k][g].IndexOf('"'));
-                                                    upToDate = upToDate.Trim();
-                                                    upToDate = upToDate.Trim(new char[] { '"' });
-                                                    string actualName = upToDate.Substring(upToDate.LastIndexOf('\\') + 1, upToDate.Length - (upToDate.LastIndexOf('\\') + 1));
-                                                    upToDate = pathName + "\\" + actualName;
-                                                    string assemble = prior + "\"" + upToDate + "\"";
+                                                    string columns = listOfPreFaults[k][g].Substring(0, listOfPreFaults[k][g].IndexOf('"'));
+                                                    string recordPath = listOfPreFaults[k][g].Substring(listOfPreFaults[k][g].IndexOf('"'));
+                                                    recordPath = recordPath.Trim();
+                                                    recordPath = recordPath.Trim(new char[] { '"' });
+                                                    string actualName = recordPath.Substring(recordPath.LastIndexOf('\\') + 1, recordPath.Length - (recordPath.LastIndexOf('\\') + 1));
+                                                    recordPath = pathName + "\\" + actualName;
+                                                    string assemble = columns + "\"" + recordPath + "\"";
                                                     listOfPreFaults[k][g] = assemble;
                                                     message = "Prefault filename path changed";
                                                     activity.Add(message);
@@ -1229,29 +1229,29 @@ namespace COMTRADEArchive
                                                     // and ext keeps that quote.
                                                     string path = listOfChannels[k][g].Substring(listOfChannels[k][g].IndexOf('"') + 1);
                                                     int lastQuote = path.IndexOf('"');
-                                                    string personal = path.Substring(0, lastQuote);
+                                                    string recordPath = path.Substring(0, lastQuote);
                                                     string ext = path.Substring(lastQuote, path.Length - lastQuote);
-                                                    personal = personal.Trim();
-                                                    personal = personal.Trim(new char[] { '"' });
-                                                    personal = personal.Substring(personal.LastIndexOf('\\') + 1, personal.Length - (personal.LastIndexOf('\\') + 1));
-                                                    personal = pathName + "\\" + personal;
-                                                    string joinPath = combinedColumns + "\"" + personal + ext;
+                                                    recordPath = recordPath.Trim();
+                                                    recordPath = recordPath.Trim(new char[] { '"' });
+                                                    recordPath = recordPath.Substring(recordPath.LastIndexOf('\\') + 1, recordPath.Length - (recordPath.LastIndexOf('\\') + 1));
+                                                    recordPath = pathName + "\\" + recordPath;
+                                                    string joinPath = combinedColumns + "\"" + recordPath + ext;
                                                     listOfChannels[k][g] = joinPath;
                                                     message = "Health Check filename path changed";
                                                     activity.Add(message);
                                                 }
                                                 for (int g = 0; g < listOfFaults[k].Count; g++)
                                                 {
-                                                    string prior = listOfFaults[k][g].Substring(0, listOfFaults[k][g].IndexOf('"'));
-                                                    string upToDate = listOfFaults[k][g].Substring(listOfFaults[k][g].IndexOf('"') + 1);
-                                                    int lastQuote = upToDate.IndexOf('"');
-                                                    string actualName = upToDate.Substring(0, lastQuote);
-                                                    string ext = upToDate.Substring(lastQuote, upToDate.Length - lastQuote);
+                                                    string columns = listOfFaults[k][g].Substring(0, listOfFaults[k][g].IndexOf('"'));
+                                                    string path = listOfFaults[k][g].Substring(listOfFaults[k][g].IndexOf('"') + 1);
+                                                    int lastQuote = path.IndexOf('"');
+                                                    string actualName = path.Substring(0, lastQuote);
+                                                    string ext = path.Substring(lastQuote, path.Length - lastQuote);
                                                     actualName = actualName.Trim();
                                                     actualName = actualName.Trim(new char[] { '"' });
                                                     actualName = actualName.Substring(actualName.LastIndexOf('\\') + 1, actualName.Length - (actualName.LastIndexOf('\\') + 1));
                                                     actualName = pathName + "\\" + actualName;
-                                                    string assemble = prior + "\"" + actualName + ext;
+                                                    string assemble = columns + "\"" + actualName + ext;
                                                     listOfFaults[k][g] = assemble;
                                                     message = "Fault filename path changed";
                                                     activity.Add(message);
@@ -1267,8 +1267,8 @@ namespace COMTRADEArchive
                                             // DME_Events\year\station\year-month\System Event or
                                             // Equipment Event. Their report paths are left
                                             // pointing at the source.
-                                            string getActualPath = GetArchiveDirectory(pathName, pathNames[k], isEvent);
-                                            if (getActualPath.Length > 0) addToList = MoveCOMTRADERecord(pathNames[k], getActualPath, true);
+                                            string eventPath = GetArchiveDirectory(pathName, pathNames[k], isEvent);
+                                            if (eventPath.Length > 0) addToList = MoveCOMTRADERecord(pathNames[k], eventPath, true);
                                         }
 
                                         // Both branches add the same rows, so a record's rows are
@@ -1361,12 +1361,9 @@ namespace COMTRADEArchive
                     {
                         if ((updatedFaultReport.Count == updatedPrefaultReport.Count) && (updatedPrefaultReport.Count == updatedChannelReport.Count))
                         {
-                            string[] arr1 = updatedFaultReport.ToArray();
-                            string[] arr2 = updatedPrefaultReport.ToArray();
-                            string[] arr3 = updatedChannelReport.ToArray();
-                            System.IO.File.WriteAllLines(fileName_Fault, arr1);
-                            System.IO.File.WriteAllLines(fileName_PreFault, arr2);
-                            System.IO.File.WriteAllLines(fileName_Channels, arr3);
+                            System.IO.File.WriteAllLines(fileName_Fault, updatedFaultReport);
+                            System.IO.File.WriteAllLines(fileName_PreFault, updatedPrefaultReport);
+                            System.IO.File.WriteAllLines(fileName_Channels, updatedChannelReport);
 
                         }
                         else
@@ -1429,8 +1426,7 @@ namespace COMTRADEArchive
                         string logDate = date[2] + date[0] + date[1];
                         string logTime = time[0] + time[1] + time[2];
                         string logFile = logPath + "\\" + logDate + "," + logTime + ",-5t,CFA,MoveWW,MeldeRen.LOG";
-                        string[] activitiesDME = activity.ToArray();
-                        System.IO.File.WriteAllLines(logFile, activitiesDME);
+                        System.IO.File.WriteAllLines(logFile, activity);
 
                         if (myException.Count > 0)
                         {
