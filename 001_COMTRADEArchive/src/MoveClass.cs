@@ -27,14 +27,14 @@ namespace COMTRADEArchive
                     // Create string for extention checker
                     string ext = filename.Substring(filename.LastIndexOf("."));
                     // Find the index of the extention for filenaming operations
-                    int indexOfMyString2 = filename.LastIndexOf(".");
+                    int extIndex = filename.LastIndexOf(".");
                     // Create a string for filename modifications
-                    string myString = filename.Substring(0, indexOfMyString2);
+                    string baseName = filename.Substring(0, extIndex);
                     // Check if file has been given the wwd marker, which is different from
                     // the marker oscillo gives it
-                    myString += ",WWD";
+                    baseName += ",WWD";
                     // Add extention again
-                    string oscilloWWD = myString + ext;
+                    string oscilloWWD = baseName + ext;
 
                     // Check to see if file exists:
                     if (File.Exists(oscilloWWD))
@@ -46,14 +46,14 @@ namespace COMTRADEArchive
                         // destination becomes "C:\a\x,WWD.dat".
                         ext = destination.Substring(destination.LastIndexOf("."));
                         // Find the index of the extention for filenaming operations
-                        indexOfMyString2 = destination.LastIndexOf(".");
+                        extIndex = destination.LastIndexOf(".");
                         // Create a string for filename modifications
-                        myString = destination.Substring(0, indexOfMyString2);
+                        baseName = destination.Substring(0, extIndex);
                         // Check if file has been given the wwd marker, which is different from
                         // the marker oscillo gives it
-                        myString += ",WWD";
+                        baseName += ",WWD";
                         // Add extention again
-                        destination = myString + ext;
+                        destination = baseName + ext;
                     }
                     // If filename with wwd doesn't exist, flag it to skip ahead.
                     else
@@ -177,10 +177,10 @@ namespace COMTRADEArchive
             // processed.
             List<string> fileText = new List<string>();
             // Get current directory, set up error file.
-            string csvpath = System.IO.Directory.GetCurrentDirectory();
+            string workingDirectory = System.IO.Directory.GetCurrentDirectory();
             // The log sits in the working directory and is cleared at the start, so it holds
             // errors from this run only.
-            string errorFile = csvpath + "\\ErrorLog.txt";
+            string errorFile = workingDirectory + "\\ErrorLog.txt";
 
             // Record all errors that do not involve file locations in this log.
             if (File.Exists(errorFile)) File.Delete(errorFile);
@@ -214,31 +214,31 @@ namespace COMTRADEArchive
                         // Everything before the quote, ending in a comma. Splitting it leaves an
                         // empty last element, so re-joining restores that trailing comma before
                         // the path is appended.
-                        string csvString1 = row.Substring(0, firstGap);
+                        string leadingText = row.Substring(0, firstGap);
                         // Takes everything from the first quote to the end of the row, so any
                         // fields after the path are carried into the path string.
                         string filenameString = row.Substring(row.IndexOf('"'));
 
                         // Trim and split.
-                        string[] csvArray1 = csvString1.Split(',');
+                        string[] leadingFields = leadingText.Split(',');
                         filenameString = filenameString.Trim();
                         // Removes the surrounding quotes only after whitespace is trimmed, since
                         // Trim('"') would stop at a trailing space.
                         filenameString = filenameString.Trim('\"');
 
                         // Check if we are looking at a file marked as archived, and place in new directory if true.
-                        int checkArchive = ArchiveTools.CheckIfFileArchived(filenameString, csvArray1[2]);
+                        int checkArchive = ArchiveTools.CheckIfFileArchived(filenameString, leadingFields[2]);
                         // If false, we need to archive the file.
                         if (checkArchive == 0)
                         {
                             // Archive Creator returns filename
-                             fileName = ArchiveTools.ArchiveCreator(filenameString, csvArray1[2], errorFile);
+                             fileName = ArchiveTools.ArchiveCreator(filenameString, leadingFields[2], errorFile);
 
                             // If we find the file and move it successfully
                             if (File.Exists(fileName))
                             {
                                 // Attempt to parse priority variable into integer.
-                                string priorityStr = csvArray1[priorityIndex];
+                                string priorityStr = leadingFields[priorityIndex];
                                 // Surrounding spaces would make TryParse fail and drop the row
                                 // with a log entry.
                                 priorityStr = priorityStr.Trim();
@@ -253,20 +253,20 @@ namespace COMTRADEArchive
                                     if (priority != 0)
                                     {
                                         // Add back everything that they got split on.
-                                        for (int j = 0; j < csvArray1.Length; j++)
+                                        for (int j = 0; j < leadingFields.Length; j++)
                                         {
                                             // Re-joins the pre-path fields with commas. Because
                                             // the last element is empty, the line ends with a
                                             // comma ready for the path.
                                             if (j == 0)
                                             {
-                                                appendLine = csvArray1[j];
+                                                appendLine = leadingFields[j];
                                             }
                                             else
                                             {
                                                 // For fields "1","x","y","" the line becomes
                                                 // "1,x,y," before the path is added.
-                                                appendLine = appendLine + ',' + csvArray1[j];
+                                                appendLine = appendLine + ',' + leadingFields[j];
                                             }
                                         }
                                         // Remove the ,WWD marker from the recorded filename
@@ -276,13 +276,13 @@ namespace COMTRADEArchive
                                             // marker must come right before it.
                                             string ext = fileName.Substring(fileName.LastIndexOf("."));
                                             // Find the index of the marker for filenaming operations
-                                            int indexOfMyString2 = fileName.LastIndexOf(",");
+                                            int markerIndex = fileName.LastIndexOf(",");
                                             // Create a string for filename modifications
-                                            string myString = fileName.Substring(0, indexOfMyString2);
+                                            string baseName = fileName.Substring(0, markerIndex);
 
                                             // This changes only the recorded text; the file is not
                                             // renamed.
-                                            fileName = myString + ext;
+                                            fileName = baseName + ext;
                                         }
 
                                         // Send edit back to filename
@@ -315,7 +315,7 @@ namespace COMTRADEArchive
                             // Move .WWD files; if the move fails, the row keeps the path the file is at.
                             if (destFile != filenameString && !FileCleanUp(filenameString, destFile, errorFile)) destFile = filenameString;
                             // Attempt to parse priority variable into integer.
-                            string priorityStr = csvArray1[priorityIndex];
+                            string priorityStr = leadingFields[priorityIndex];
                             // Surrounding spaces would make TryParse fail and drop the row with a
                             // log entry.
                             priorityStr = priorityStr.Trim();
@@ -330,19 +330,19 @@ namespace COMTRADEArchive
                                 if (priority != 0)
                                 {
                                     // Add back everything that they got split on.
-                                    for (int j = 0; j < csvArray1.Length; j++)
+                                    for (int j = 0; j < leadingFields.Length; j++)
                                     {
                                         // Same re-join as above; the trailing empty field supplies
                                         // the comma before the path.
                                         if (j == 0)
                                         {
-                                            appendLine = csvArray1[j];
+                                            appendLine = leadingFields[j];
                                         }
                                         else
                                         {
                                             // The fields are joined in their original order, so
                                             // the column layout is unchanged.
-                                            appendLine = appendLine + ',' + csvArray1[j];
+                                            appendLine = appendLine + ',' + leadingFields[j];
                                         }
                                     }
 
@@ -369,13 +369,13 @@ namespace COMTRADEArchive
                         fileText.Add(row);
 
                         // Find priority index
-                        string[] csvArray1 = row.Split(',');
+                        string[] headerFields = row.Split(',');
                         // If several header cells read PRIORITY, the last one wins.
-                        for (int j = 0; j < csvArray1.Length; j++)
+                        for (int j = 0; j < headerFields.Length; j++)
                         {
                             // The match ignores case and surrounding spaces, so " Priority " is
                             // found.
-                            string tempString = csvArray1[j].ToUpper();
+                            string tempString = headerFields[j].ToUpper();
                             tempString = tempString.Trim();
                             if (tempString == "PRIORITY") priorityIndex = j;
                         }
@@ -389,10 +389,9 @@ namespace COMTRADEArchive
             // The original file is deleted before the new one is written, so a failed write leaves
             // no index at all.
             File.Delete(csvFile);
-            string[] newCSV = fileText.ToArray();
             // WriteAllLines overwrites on its own, so the content written is the same with or
             // without the delete above.
-            File.WriteAllLines(csvFile, newCSV);
+            File.WriteAllLines(csvFile, fileText);
         }
     }
 }
