@@ -14,11 +14,11 @@ namespace COMTRADEArchive
         public static string GetStationName(string filename)
         {
             string returnStatement = "Cannot extract station name from filename.";
-            string[] directories = filename.Split(',');
+            string[] fields = filename.Split(',');
 
-            if (directories[3].Length > 0)
+            if (fields[3].Length > 0)
             {
-                string stationName = directories[3];
+                string stationName = fields[3];
 
                 if (stationName.Length > 16)
                 {
@@ -91,24 +91,24 @@ namespace COMTRADEArchive
         public static string GetYearOrMonth(string filename, int switchvar)
         {
             string returnStatement = "Cannot extract date or month";
-            string[] directories = filename.Split(',');
+            string[] fields = filename.Split(',');
             string extension = filename.Substring(filename.LastIndexOf('.') + 1);
             extension = extension.ToUpper();
-            if (directories.Length > 0)
+            if (fields.Length > 0)
             {
-                if (directories[0].Length == 6)
+                if (fields[0].Length == 6)
                 {
-                    string year = directories[0].Substring(0, 2);
+                    string year = fields[0].Substring(0, 2);
                     string month = "";
                     // For LOG files whose third field contains 't', the month is read from
                     // characters 4–5 instead of 2–3; fewer than three fields throws.
-                    if ((extension == "LOG") && (directories[2].Contains('t')))
+                    if ((extension == "LOG") && (fields[2].Contains('t')))
                     {
-                        month = directories[0].Substring(4, 2);
+                        month = fields[0].Substring(4, 2);
                     }
                     else
                     {
-                        month = directories[0].Substring(2, 2);
+                        month = fields[0].Substring(2, 2);
                     }
                     int yearint = Int32.Parse(year);
                     if (yearint > 70)
@@ -133,11 +133,11 @@ namespace COMTRADEArchive
             return returnStatement;
         }
         /// <summary>
-        /// Returns false when the last field (var 0) or second-to-last field (var 1), in upper
-        /// case, begins with any trigger. Triggers must already be upper case. Any other var
-        /// compares an empty string, so it stays true.
+        /// Returns false when the last field (fieldFromEnd 0) or second-to-last field
+        /// (fieldFromEnd 1), in upper case, begins with any trigger. Triggers must already be upper
+        /// case. Any other fieldFromEnd compares an empty string, so it stays true.
         /// </summary>
-        public static bool CheckTrigger(string filenameNoDirectory, List<string> triggers, int var)
+        public static bool CheckTrigger(string filenameNoDirectory, List<string> triggers, int fieldFromEnd)
         {
             bool flag = true;
             filenameNoDirectory = filenameNoDirectory.Substring(0, filenameNoDirectory.LastIndexOf('.'));
@@ -146,11 +146,11 @@ namespace COMTRADEArchive
             {
                 string substr = "";
                 
-                if (var == 0)
+                if (fieldFromEnd == 0)
                 {
                     substr = dirSplit[dirSplit.Length - 1].ToUpper();
                 }
-                if(var == 1)
+                if(fieldFromEnd == 1)
                 {
                     substr = dirSplit[dirSplit.Length - 2].ToUpper();
                 }

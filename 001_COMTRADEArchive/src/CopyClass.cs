@@ -12,19 +12,19 @@ namespace COMTRADEArchive
         {
             int counter = 0;
             string extension = "";
-            string f = "";
+            string shortExtension = "";
 
             extension = filename.Substring(filename.LastIndexOf(".") + 1);
 
-            foreach (char s in extension.ToCharArray())
+            foreach (char c in extension.ToCharArray())
             {
                 if (counter < 3)
                 {
-                    f += s.ToString();
+                    shortExtension += c.ToString();
                 }
                 counter++;
             }
-            extension = f;
+            extension = shortExtension;
 
             return extension;
         }

@@ -96,8 +96,8 @@ namespace COMTRADEArchive
                             {
                                 // MoveCD runs only when the destination has no invalid path
                                 // characters; MoveCN and Copy get no such check.
-                                bool flag = FilePathHasInvalidChars(args[2],errorFile);
-                                if (!flag)
+                                bool hasInvalidChars = FilePathHasInvalidChars(args[2],errorFile);
+                                if (!hasInvalidChars)
                                 {
                                     MoveCD.MoveFiles(args[1], args[2]);
                                 }    
@@ -157,12 +157,12 @@ namespace COMTRADEArchive
                                     // Entries are joined with "\n" only, and the file is rebuilt
                                     // by appending in the same order it was read, with any new
                                     // station last.
-                                    string writENV = stations.Item1 + "," + stations.Item2 + "\n";
-                                    if (writENV != null)
+                                    string iniLine = stations.Item1 + "," + stations.Item2 + "\n";
+                                    if (iniLine != null)
                                     {
-                                        if(writENV.Length > 0)
+                                        if(iniLine.Length > 0)
                                         {
-                                            System.IO.File.AppendAllText(iniFile, writENV);
+                                            System.IO.File.AppendAllText(iniFile, iniLine);
                                         }
                                         
                                     }
