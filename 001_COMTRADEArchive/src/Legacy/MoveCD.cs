@@ -55,7 +55,7 @@ namespace COMTRADEArchive.Legacy
                                             string dateTime = "01/01/2020 01:01:01";
                                             try
                                             {
-                                                dateTime = ArchiveTools.GetYearOrMonth(@cfgName, 0).Substring(0, 4) +
+                                                dateTime = ArchiveTools.GetYearOrMonth(cfgName, 0).Substring(0, 4) +
                                            "/01/01 01:01:01";
                                                 dt = DateTime.Parse(dateTime);
                                             }
@@ -65,12 +65,12 @@ namespace COMTRADEArchive.Legacy
                                                 string writeExc = "Error encountered while converting" +
                                             " DateTime to month and year: \n(" + dateTime + ")-" + exMessage + "\n";
                                                 System.IO.File.AppendAllText(errorFile, writeExc);
-                                                dt = DateTime.Parse(ArchiveTools.GetYearOrMonth(@cfgName, 0) + "-01-01 00:00:00");
+                                                dt = DateTime.Parse(ArchiveTools.GetYearOrMonth(cfgName, 0) + "-01-01 00:00:00");
                                             }
                                             // The month field of the name is parsed as a count. Each unit
                                             // adds 0.5 s of real time: a value of 7200 adds 3600 s,
                                             // one hour past midnight of January 1.
-                                            int offsetSeconds = Int32.Parse(ArchiveTools.GetYearOrMonth(@cfgName, 1));
+                                            int offsetSeconds = Int32.Parse(ArchiveTools.GetYearOrMonth(cfgName, 1));
                                             Int64 offsetSecondsFull = TimeSpan.TicksPerMillisecond * 500L * offsetSeconds;
                                             TimeSpan tmSp = TimeSpan.FromTicks(offsetSecondsFull);
                                             dt = dt.Date + tmSp;
@@ -165,7 +165,6 @@ namespace COMTRADEArchive.Legacy
             // "...\2019-10\X.CFG" it is "\2019-10\X.CFG", so the target folder ends up as
             // destinationDirectory\2019-10.
             string directoryPath = destinationDirectory + filename.Substring(filename.LastIndexOf("\\", lastindex - 1));
-            string directory = filename.Substring(0, lastindex);
             directoryPath = directoryPath.Substring(0, directoryPath.LastIndexOf('\\'));
             try
             {

@@ -50,10 +50,10 @@ namespace COMTRADEArchive.Legacy
 
                                         // The date and the offset are read from the original name,
                                         // before cfgName is rebuilt from the year and station.
-                                        dt = DateTime.Parse(ArchiveTools.GetYearOrMonth(@cfgName, 1) + "/01/" + ArchiveTools.GetYearOrMonth(@cfgName, 0), System.Globalization.CultureInfo.InvariantCulture);
-                                        int offsetSeconds = Int32.Parse(ArchiveTools.GetYearOrMonth(@cfgName, 2));
-                                        string stationName = ArchiveTools.GetStationName(@cfgName);
-                                        cfgName = ArchiveTools.GetYearOrMonth(@cfgName, 0) + stationName;
+                                        dt = DateTime.Parse(ArchiveTools.GetYearOrMonth(cfgName, 1) + "/01/" + ArchiveTools.GetYearOrMonth(cfgName, 0), System.Globalization.CultureInfo.InvariantCulture);
+                                        int offsetSeconds = Int32.Parse(ArchiveTools.GetYearOrMonth(cfgName, 2));
+                                        string stationName = ArchiveTools.GetStationName(cfgName);
+                                        cfgName = ArchiveTools.GetYearOrMonth(cfgName, 0) + stationName;
                                         cfgName = cfgName.ToUpper();
 
                                         // Same 0.5-second-per-unit offset as in MoveCD.
@@ -137,7 +137,6 @@ namespace COMTRADEArchive.Legacy
         {
             int lastindex = filename.LastIndexOf("\\");
             string directoryPath = destinationDirectory + filename.Substring(filename.LastIndexOf("\\", lastindex - 1));
-            string directory = filename.Substring(0, lastindex);
             directoryPath = directoryPath.Substring(0, directoryPath.LastIndexOf('\\'));
             try
             {

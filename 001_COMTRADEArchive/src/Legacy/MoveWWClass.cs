@@ -82,9 +82,9 @@ namespace COMTRADEArchive.Legacy
                                                 // split of the row leaves no comma inside it.
                                                 try
                                                 {
-                                                    long l1 = GetUNIXTime(lineVals[3]);
-                                                    long l2 = GetUNIXTime(finalDate);
-                                                    if (l1> l2)
+                                                    long rowTime = GetUNIXTime(lineVals[3]);
+                                                    long finalTime = GetUNIXTime(finalDate);
+                                                    if (rowTime > finalTime)
                                                     {
                                                         finalDate = lineVals[3];
                                                     }
@@ -110,8 +110,8 @@ namespace COMTRADEArchive.Legacy
                                     }
                                     // Uses the first field of the first data row as the key,
                                     // paired with the latest date seen among rows that archived.
-                                    string envWrite = noheaderLines[0].Split(',')[0] + "," + finalDate + "\n";
-                                    System.IO.File.AppendAllText(iniFile, envWrite);
+                                    string iniLine = noheaderLines[0].Split(',')[0] + "," + finalDate + "\n";
+                                    System.IO.File.AppendAllText(iniFile, iniLine);
                                 }
                             }
                             else
