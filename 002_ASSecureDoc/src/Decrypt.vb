@@ -30,7 +30,6 @@ Public Class Decrypt : Implements ASDecrypt
         Dim oReader As StreamReader
         Dim sReadBuffer As String = String.Empty
         Dim sDataBuffer As New System.Text.StringBuilder()
-        Dim iCurrentLine As Integer
         Try
             oReader = New StreamReader(sPath)
             sReadBuffer = oReader.ReadToEnd()
@@ -39,17 +38,11 @@ Public Class Decrypt : Implements ASDecrypt
             'Split on caret character because this is actually multiply encoded RSA with a max encoded length of ~130 chars.
             Dim sReadArray() As String
             sReadArray = Split(sReadBuffer, "^")
-            iCurrentLine = UBound(sReadArray)
             sReadBuffer = String.Empty
             ' Chunks are decrypted separately and appended in file order, so a line may span
             ' chunks.
             For Each line As String In sReadArray
-                sReadBuffer = line
-                iCurrentLine += 1
-                If iCurrentLine >= 25 Then
-                    iCurrentLine = 0
-                End If
-                sDataBuffer.Append(DecryptData(sReadBuffer))
+                sDataBuffer.Append(DecryptData(line))
             Next
 
 
@@ -67,13 +60,13 @@ Public Class Decrypt : Implements ASDecrypt
     End Function
 
     Private Function DecryptData(ByVal theData As String) As String
-        Dim oReader As RSACryptoServiceProvider = New RSACryptoServiceProvider
+        Dim oRSA As RSACryptoServiceProvider = New RSACryptoServiceProvider
         Dim sReadArray() As String
         Dim DataBuffer As New System.Text.StringBuilder
         Try
             If theData <> "" Then
                 'Assign key
-                oReader.FromXmlString(KeyData)
+                oRSA.FromXmlString(KeyData)
                 ' Each chunk is a comma-separated list of decimal byte values, and CByte throws on
                 ' values above 255.
                 sReadArray = Split(theData, ",")
@@ -85,7 +78,7 @@ Public Class Decrypt : Implements ASDecrypt
                 Next
 
                 ' False selects PKCS#1 v1.5 padding rather than OAEP.
-                Dim finalarray As Byte() = oReader.Decrypt(bytes, False)
+                Dim finalarray As Byte() = oRSA.Decrypt(bytes, False)
 
                 For X As Long = 0 To UBound(finalarray)
                     ' Each decrypted byte becomes one character.
